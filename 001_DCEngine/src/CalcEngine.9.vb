@@ -1,0 +1,86 @@
+Imports System.Math, DCMemory.MemEng
+
+Partial Public Class CalcEngine
+
+    ''' <summary>
+    ''' Returns the quotient digits. The remainder is left in public_buf_for_devision. Example: "7"
+    ''' / "2" gives "3" with remainder "1".
+    ''' </summary>
+    Public Function devision(ByVal number1 As String, ByVal number2 As String, ByRef point As Boolean)
+        Dim buf, gleichungszeichen As String
+        Dim minus_sign As String
+        Dim digits_to_add, before_operation_count, i, pad_count As Integer
+        Dim look_point, lb_number1 As Short
+        Dim lb_number2 As Integer
+        Dim operationFound As Boolean = False
+        Dim tmp As Object
+
+        buf = ""
+        before_operation_count = 0
+        minus_sign = ""
+        gleichungszeichen = ""
+        look_point = 1
+        lb_number1 = Len(number1)
+        lb_number2 = Len(number2)
+        While operationFound = False
+            If point = True Then
+                ' With point set, each "@" stands for a zero digit past the end of the dividend. A
+                ' window that starts on one ends the division.
+                For pad_count = 1 To lb_number2 + 1
+                    number1 &= "@"
+                Next
+            End If
+            Do
+                ' The first window takes as many digits as the divisor has. After that, one digit
+                ' is brought down per step.
+                If gleichungszeichen <> "" Or point = True Then
+                    buf = gleichungszeichen & Mid(number1, look_point, 1 + before_operation_count)
+                    digits_to_add = 1
+                ElseIf gleichungszeichen = "" Then
+                    buf = gleichungszeichen & Mid(number1, look_point, lb_number2 + before_operation_count)
+                    digits_to_add = lb_number2
+                End If
+                If point = True Then
+                    If Left(buf, 1) = "@" Then Exit While
+                    buf = Replace(buf, "@", "0")
+                End If
+                If look_point + before_operation_count > Len(number1) Then Exit While
+                If look_point + before_operation_count = Len(number1) Then operationFound = True
+                ' A result of 2 is treated as window smaller than divisor, so the window widens by
+                ' one digit.
+                If c_compare(buf, number2, True) <> 2 Then
+                    Exit Do
+                Else
+                    ' Once the quotient has begun, each widening adds a zero digit to it.
+                    If minus_sign <> "" And (look_point > 1 Or before_operation_count > 0) Then minus_sign &= "0"
+                    before_operation_count += 1
+                End If
+            Loop
+            ' Tries multiples 1 to 9. A digit is accepted only if the remainder is at least 0 and
+            ' below the divisor. Setting i to 10 ends the search.
+            For i = 1 To 9
+                tmp = multipl(number2, CStr(i), False)
+                If c_compare(buf, CStr(tmp), True) = 1 Or c_compare(buf, CStr(tmp), True) = 3 Then
+                    gleichungszeichen = c_minus(buf, CStr(tmp), False)
+                    If (c_compare(buf, gleichungszeichen, True) = 1 Or c_compare(buf, gleichungszeichen, True) = 3) And c_compare(number2, gleichungszeichen, True) = 1 And _
+                        (c_compare(gleichungszeichen, 0, True) = 1 Or c_compare(gleichungszeichen, 0, True) = 3) Then
+                        minus_sign &= CStr(i)
+                        look_point += digits_to_add
+                        i = 10
+                    End If
+                    If before_operation_count >= 1 Then
+                        look_point += before_operation_count
+                    End If
+                    before_operation_count = 0
+                End If
+            Next
+            ' The shared float caps the quotient length.
+            If Len(minus_sign) = float Then operationFound = True
+        End While
+
+        devision = minus_sign
+        ' With no quotient digit, the whole dividend becomes the remainder.
+        If minus_sign = "" Then gleichungszeichen = number1
+        public_buf_for_devision = gleichungszeichen
+    End Function
+End Class
