@@ -1,5 +1,4 @@
 Partial Public Class CalcEngine
-    Const pi = System.Math.PI
 #Region "Initialize"
     ''' <summary>
     ''' Checks characters only, not format: any mix of digits, "e", "E", "-", "." and "," passes,

@@ -112,6 +112,9 @@ Partial Public Class CalcEngine
         Return result
     End Function
 
+    ' The results of c_compare: number1 is greater, number2 is greater, both are equal.
+    Private Const Gr As Integer = 1, Sm As Integer = 2, Eq As Integer = 3
+
     Private Function c_compare(ByVal number1 As String, ByVal number2 As String, ByVal absValue As Boolean) As Integer
         Dim sta(10000) As String
         Dim stb(10000) As String
