@@ -1,3 +1,6 @@
+' The engine keeps its settings and memory in Shared fields, so the tests run one at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' Makes and calls the engine as the example program does.
 ''' </summary>

@@ -59,6 +59,9 @@ Partial Public Class CalcEngine
         expression = Replace(expression, "0t", "0*t")
         expression = Replace(expression, "pit", "pi*t")
         expression = Replace(expression, "t(", "t*(")
+        ' Function names that end in t keep their bracket.
+        expression = Replace(expression, "cbrt*(", "cbrt(")
+        expression = Replace(expression, "cot*(", "cot(")
 
         Return expression
     End Function
@@ -79,7 +82,6 @@ Partial Public Class CalcEngine
         text_from_user = varMultReplace(text_from_user)
         'replaces minus (-) that will mark the beggining of a negative number with the letter "m"
         'replaces minus that will mark that the next will be a negative number with the parenthesis around with 1*(-5)
-        If InStr(1, text_from_user, "-") = 1 Then text_from_user = Replace(text_from_user, "-", "m")
         text_from_user = Replace(text_from_user, "-(", "-1c001c(")
         ' Protects the minus in an exponent such as "1e-5" from being coded as subtraction further
         ' down; "en" is turned back into "E-" at the end.
@@ -189,7 +191,7 @@ Partial Public Class CalcEngine
         'replaces inverse trig functions that dont start with the letter "a", and replaces the long name before the short name
         text_from_user = Replace(text_from_user, "arccsc", "1c001c1c031c")
         text_from_user = Replace(text_from_user, "arcsec", "1c001c1c032c")
-        text_from_user = Replace(text_from_user, "arccot", "1c012c1c033c")
+        text_from_user = Replace(text_from_user, "arccot", "1c001c1c033c")
 
 
         'replaces negative functions not inverse trig or hyperbolic(Absolute,log,ln,factorial), replaces the long name before the short name
@@ -197,6 +199,8 @@ Partial Public Class CalcEngine
         text_from_user = Replace(text_from_user, "-log[", "-1c001c")
         text_from_user = Replace(text_from_user, "-ln", "-1c018c")
         text_from_user = Replace(text_from_user, "-!", "-1c001cc008c1")
+        ' A minus that starts the text is a sign: only it becomes "m", once the rules above have seen it.
+        If InStr(1, text_from_user, "-") = 1 Then text_from_user = Replace(text_from_user, "-", "m", 1, 1)
 
         'replaces inverse trig functions that dont start with the letter "a", and replaces the long name before the short name
         text_from_user = Replace(text_from_user, "arcsin", "1c012c")
@@ -217,7 +221,7 @@ Partial Public Class CalcEngine
         text_from_user = Replace(text_from_user, "log[", "")
         text_from_user = Replace(text_from_user, "ln", "1c018c")
         ' "]" closes a log base.
-        text_from_user = Replace(text_from_user, "]", " c009c")
+        text_from_user = Replace(text_from_user, "]", "c009c")
 
 
         ' Factorial is postfix, so it gets a dummy right operand 1, e.g. "5!" becomes "5c008c1".

@@ -379,7 +379,7 @@ Partial Public Class CalcEngine
         Dim result As Object = 1
 
         ' 0! runs no iteration and returns 1; 4! builds 1, 2, 6, 24.
-        For i As Object = 1 To number1
+        For i As Object = 1 To CInt(number1)
             result = multipl(CStr(result), CStr(i), False)
         Next i
 

@@ -186,7 +186,8 @@ Partial Public Class CalcEngine
             End If
         Next
 
-        While A < B
+        ' Runs over the interior points only; half a step of margin absorbs the rounding of A.
+        While A + xi < B - xi / 2
 
             A = A + xi
             For iiii = 0 To hhhhhhhhh - 1

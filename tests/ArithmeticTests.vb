@@ -1,0 +1,27 @@
+Public Class ArithmeticTests
+
+    <Theory>
+    <InlineData("2+3*4", "14")>
+    Public Sub FollowsPrecedence(expression As String, expected As String)
+        Assert.Equal(expected, Evaluate(expression))
+    End Sub
+
+    <Theory>
+    <InlineData("-5-2", "-7")>
+    <InlineData("-(2+3)", "-5")>
+    <InlineData("-sin(pi/2)", "-1")>
+    <InlineData("-5+2*3", "1")>
+    <InlineData("4--2", "6")>
+    <InlineData("-pi", "-3.14159265358979")>
+    Public Sub TakesALeadingMinusAsASign(expression As String, expected As String)
+        Assert.Equal(expected, Evaluate(expression))
+    End Sub
+
+    <Theory>
+    <InlineData("5!", "120")>
+    <InlineData("0!", "1")>
+    Public Sub ComputesFactorials(expression As String, expected As String)
+        Assert.Equal(expected, Evaluate(expression))
+    End Sub
+
+End Class
