@@ -195,14 +195,14 @@ Partial Public Class CalcEngine
         temp_answer = ""
 
         ' Only number1's sign is tested: when negative, both minus signs are dropped, the
-        ' magnitudes added and the result negated. Dots become commas only here.
+        ' magnitudes added and the result negated. Dots become commas.
         If Left(number1, 1) = "-" Then
             negative = True
             number1 = Replace(number1, "-", "")
             number2 = Replace(number2, "-", "")
-            number1 = Replace(number1, ".", ",")
-            number2 = Replace(number2, ".", ",")
         End If
+        number1 = Replace(number1, ".", ",")
+        number2 = Replace(number2, ".", ",")
 
         ' The leading zero gives a carry out of the top digit a place to land.
         number1 = "0" + number1
@@ -276,13 +276,14 @@ Partial Public Class CalcEngine
             If mnp = 0 And temp1(mnp) = "0" Then temp1(mnp) = ""
             temp_answer = temp_answer + temp1(mnp)
             ' The line break marks the end, so the replace below drops ",0" only as the final
-            ' fraction; e.g. "07,0" gives "7". Any other result keeps the line break.
+            ' fraction; e.g. "07,0" gives "7". The line break itself is dropped after that.
             If mnp = l2 Then temp_answer = temp_answer + vbCrLf
         Next
 
         If negative = True Then temp_answer = "-" + temp_answer
 
         temp_answer = Replace(temp_answer, ",0" + vbCrLf, "")
+        temp_answer = Replace(temp_answer, vbCrLf, "")
         Dim r As String
         r = temp_answer
         Return r

@@ -22,6 +22,8 @@ Partial Public Class CalcEngine
             number1 = Replace(number1, "-", "")
             number2 = Replace(number2, "-", "")
         End If
+        number1 = Replace(number1, ".", ",")
+        number2 = Replace(number2, ".", ",")
 
 
         number1 = "0" + number1
@@ -100,15 +102,17 @@ Partial Public Class CalcEngine
             End If
 
         Next
+        ' The CRLF added above marks the end of the text, so only a trailing ",0" is removed,
+        ' while a ",0" inside a number such as "1,05" stays. The CRLF itself goes after that.
+        result = Replace(result, ",0" & vbCrLf, "")
+        result = Replace(result, vbCrLf, "")
+        While Left(result, 1) = "0" And Mid(result, 2, 1) <> ","
+            result = Right(result, Len(result) - 1)
+        End While
+        ' The sign goes in front once the leading zeros are gone.
         If neg Then
             result = "-" & result
         End If
-        ' The CRLF added above marks the end of the text, so only a trailing ",0" is removed,
-        ' while a ",0" inside a number such as "1,05" stays.
-        result = Replace(result, ",0" & vbCrLf, "")
-        While Left(result, 1) = "0"
-            result = Right(result, Len(result) - 1)
-        End While
         Return result
     End Function
 
@@ -251,7 +255,7 @@ Partial Public Class CalcEngine
         number1.TrimStart()
         number2.TrimStart()
 
-        ' A trailing CRLF, as c_minus leaves on results not ending in ",0", is removed here.
+        ' A trailing CRLF is removed here.
         number1 = Replace(number1, vbCrLf, "")
         number1 = Replace(number1, "-", "")
         number2 = Replace(number2, "-", "")
@@ -388,7 +392,7 @@ Partial Public Class CalcEngine
 
     ''' <summary>
     ''' The arguments are ByRef, so the caller's strings lose their minus signs and the divisor
-    ''' loses its comma. Only "," is recognised as the decimal sign here.
+    ''' loses its comma. A "." is taken as the decimal sign "," too.
     ''' </summary>
     Public Function devide(ByRef numbr1 As String, ByRef numbr2 As String, ByRef negative As Boolean) As String
         Dim result As String = ""
@@ -400,6 +404,8 @@ Partial Public Class CalcEngine
         'first remove the negative signs
         numbr2 = Replace(numbr2, "-", "")
         numbr1 = Replace(numbr1, "-", "")
+        numbr1 = Replace(numbr1, ".", ",")
+        numbr2 = Replace(numbr2, ".", ",")
 
         'Find if there's comma in number 2 then
         'remove it by making number 1 bigger so not to get a remainder

@@ -1,0 +1,23 @@
+Public Class BigNumberTests
+
+    <Theory>
+    <InlineData("123456789123456789bn+1", "123456789123456790")>
+    <InlineData("3bn-12", "-9")>
+    <InlineData("-5bn+3", "-2")>
+    <InlineData("99999999999999999999bn*99", "9899999999999999999901")>
+    <InlineData("1bn/3", "0,33333333333333333333")>
+    Public Sub ComputesWholeNumbersDigitByDigit(expression As String, expected As String)
+        Assert.Equal(expected, Evaluate(expression))
+    End Sub
+
+    <Theory>
+    <InlineData("1.5bn+1", "2,5")>
+    <InlineData("5.5bn-2.25", "3,25")>
+    <InlineData("1.5bn-1", "0,5")>
+    <InlineData("2.5bn*2", "5,0")>
+    <InlineData("10.5bn/2", "5,25")>
+    Public Sub TakesDecimalsWithAPoint(expression As String, expected As String)
+        Assert.Equal(expected, Evaluate(expression))
+    End Sub
+
+End Class
