@@ -79,8 +79,9 @@ Public Class Memory
 
     Public Sub DeleteMem(ByVal index As Integer)
 
-        ' Capping at 999 keeps the read of row i + 1 within the last row, 1000.
-        If lastMemIndex >= 1000 Then lastMemIndex = 999
+        ' The count drops by one first, so the rows after index move up one and the read of row
+        ' i + 1 stays within the old count.
+        lastMemIndex -= 1
         For i As Integer = index To lastMemIndex - 1
 
             memory(i, 0) = memory(i + 1, 0)
@@ -92,7 +93,7 @@ Public Class Memory
         Dim i, j As Integer
         For i = 0 To lastMemIndex - 1
             If memory(i, 1) = name Then
-                If lastMemIndex >= 1000 Then lastMemIndex = 999
+                lastMemIndex -= 1
                 For j = i To lastMemIndex - 1
 
                     memory(j, 0) = memory(j + 1, 0)
