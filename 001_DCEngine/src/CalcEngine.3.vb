@@ -43,9 +43,10 @@ Partial Public Class CalcEngine
                 End If
             Next
             ' No divisor was found in this pass, so the remaining value is prime and ends the
-            ' string. A value fully reduced by 2, 3 and 5 leaves 1 here, so 8 gives "2*2*2*1".
+            ' string. A value fully reduced by 2, 3 and 5 leaves 1 here, which is no factor: the
+            ' trailing "*" goes instead, so 8 gives "2*2*2". Only 1 itself gives "1".
             If start = Prime_Num Then
-                Factors += Prime_Num.ToString()
+                If Prime_Num > 1 Or Factors = "" Then Factors += Prime_Num.ToString() Else Factors = Left(Factors, Len(Factors) - 1)
                 done = True
             End If
 
