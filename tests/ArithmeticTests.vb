@@ -2,7 +2,20 @@ Public Class ArithmeticTests
 
     <Theory>
     <InlineData("2+3*4", "14")>
+    <InlineData("(2+3)*4", "20")>
+    <InlineData("10-2-3", "5")>
+    <InlineData("8/2/2", "2")>
+    <InlineData("2^10", "1024")>
+    <InlineData("1e-5*2", "2E-05")>
+    <InlineData("pi", "3.14159265358979")>
     Public Sub FollowsPrecedence(expression As String, expected As String)
+        Assert.Equal(expected, Evaluate(expression))
+    End Sub
+
+    <Theory>
+    <InlineData("1+x", "serror")>
+    <InlineData("sqr(-1)", "er")>
+    Public Sub MarksOperandsAndResultsThatAreNoNumber(expression As String, expected As String)
         Assert.Equal(expected, Evaluate(expression))
     End Sub
 

@@ -10,6 +10,12 @@ Public Class BigNumberTests
         Assert.Equal(expected, Evaluate(expression))
     End Sub
 
+    <Fact>
+    Public Sub DevideComputesTheSetNumberOfDigits()
+        Dim engine As New CalcEngine(False, False, New DCMemory.Memory, 20, ".")
+        Assert.Equal("3,14285714285714285714", engine.devide("22", "7", False))
+    End Sub
+
     <Theory>
     <InlineData("1.5bn+1", "2,5")>
     <InlineData("5.5bn-2.25", "3,25")>

@@ -10,4 +10,17 @@ Public Class CalculusTests
         Assert.Equal(expected, Evaluate(expression))
     End Sub
 
+    <Theory>
+    <InlineData("AppDerivative(3,x,x^2)", "6")>
+    <InlineData("solve(0,4,x,x^2=2)", "1.41422")>
+    Public Sub DifferentiatesAndSolves(expression As String, expected As String)
+        Assert.Equal(expected, Evaluate(expression))
+    End Sub
+
+    <Fact>
+    Public Sub NumericalSolvingSearchesTheWholeInterval()
+        Dim engine As New CalcEngine(False, False, New DCMemory.Memory, 20, ".")
+        Assert.Equal("3", engine.numericalSolving({0, 10}, 5, "x", {"x^2", "9"}, -1))
+    End Sub
+
 End Class

@@ -1,6 +1,23 @@
 Public Class ScientificTests
 
     <Theory>
+    <InlineData("sin(pi/2)", "1")>
+    <InlineData("arcsin(0.5)", "0.523598775598299")>
+    <InlineData("coth(1)", "1.31303528549933")>
+    <InlineData("abs(-3)", "3")>
+    <InlineData("ln(e)", "1")>
+    Public Sub EvaluatesFunctionsInRadians(expression As String, expected As String)
+        Assert.Equal(expected, Evaluate(expression))
+    End Sub
+
+    <Theory>
+    <InlineData("sin(30)", "0.5")>
+    <InlineData("tan(45)", "1")>
+    Public Sub EvaluatesFunctionsInDegrees(expression As String, expected As String)
+        Assert.Equal(expected, Evaluate(expression, degrees:=True))
+    End Sub
+
+    <Theory>
     <InlineData("log[2]8", "3")>
     <InlineData("-log[2]8", "-3")>
     Public Sub TakesTheLogarithmToABase(expression As String, expected As String)
