@@ -151,8 +151,20 @@ Partial Public Class CalcEngine
         Return result
 
     End Function
+    ''' <summary>
+    ''' Multiplies out each summand with ROP, a summand after "-" as a product with -1, and collects
+    ''' like terms of the whole with CLT; for example, "x*(x+1)+x" gives "x^2+2*x".
+    ''' </summary>
     Public Function simplify(ByVal expression As String) As String
-
+        Dim summands(,) As String = DoSums(expression)
+        Dim expanded As String = ""
+        Dim i As Integer
+        Do While summands(i, 0) <> ""
+            If summands(i, 1) = "-" Then summands(i, 0) = "-1*" + summands(i, 0)
+            expanded = expanded + "+" + ROP(summands(i, 0))
+            i = i + 1
+        Loop
+        Return CLT(Replace(expanded, "+-", "-"))
     End Function
     Private Function RemoveUnnecParentases(ByVal expr As String) As String
         ' Remove parentases like ((2*3)+5)
@@ -226,7 +238,7 @@ Partial Public Class CalcEngine
         For i = 0 To tempexpr.getNumberOfOperators() - 1
             ' Only operator entries tagged with these markers are kept, in text order. The split
             ' loop reads one level from them per sign.
-            If tempexpr.GetUnorderedOperators(i, 0) = "c003c" Or tempexpr.GetUnorderedOperators(i, 2) = "c004c" Then
+            If tempexpr.GetUnorderedOperators(i, 0) = "c003c" Or tempexpr.GetUnorderedOperators(i, 0) = "c004c" Then
                 FromSharedPArts(j, 0) = tempexpr.GetUnorderedOperators(i, 0)
                 FromSharedPArts(j, 1) = tempexpr.GetUnorderedOperators(i, 1)
                 FromSharedPArts(j, 2) = tempexpr.GetUnorderedOperators(i, 2)
@@ -309,6 +321,7 @@ Partial Public Class CalcEngine
         While Cmp(NumberOfTerms, 0) <> ""
             Terms(NumberOfTerms, 0) = Cmp(NumberOfTerms, 0)
             Terms(NumberOfTerms, 3) = Cmp(NumberOfTerms, 1)
+            If Terms(NumberOfTerms, 3) = "" Then Terms(NumberOfTerms, 3) = "+"
             NumberOfTerms += 1
         End While
         For count = 0 To NumberOfTerms - 1
@@ -476,6 +489,13 @@ Partial Public Class CalcEngine
                         term2.clearTemp()
                         term2.PrepareExpression(part)
                         Terms(count, 1) = term2.Calculate
+                        ' The merged coefficient's sign becomes the row's sign.
+                        If Left(Terms(count, 1), 1) = "-" Then
+                            Terms(count, 3) = "-"
+                            Terms(count, 1) = Mid(Terms(count, 1), 2)
+                        Else
+                            Terms(count, 3) = "+"
+                        End If
                         ' This shifts later rows up one to remove the merged row. NumberOfTerms is
                         ' not reduced, so the tail rows stay empty.
                         For count3 = count2 To NumberOfTerms - 1
@@ -497,16 +517,17 @@ Partial Public Class CalcEngine
         For count = 0 To NumberOfTerms - 1
             If Terms(count, 1) <> "" Then
                 If Terms(count, 2) <> "" And Terms(count, 1) <> "0" Then
-                    ' Each term is followed by the sign of the next row, because signs are stored
-                    ' with the term they precede. Terms whose coefficient is "0" drop out.
-                    factoredExpression = factoredExpression + Terms(count, 1) + Terms(count, 4) + Terms(count, 2) + Terms(count + 1, 3)
+                    ' Each term is written after its own sign, because signs are stored with the
+                    ' term they precede. Terms whose coefficient is "0" drop out with their sign.
+                    factoredExpression = factoredExpression + Terms(count, 3) + Terms(count, 1) + Terms(count, 4) + Terms(count, 2)
                 Else
                     If Terms(count, 1) <> "0" Then
-                        factoredExpression = factoredExpression + Terms(count, 1)
+                        factoredExpression = factoredExpression + Terms(count, 3) + Terms(count, 1)
                     End If
                 End If
             End If
         Next
+        If Left(factoredExpression, 1) = "+" Then factoredExpression = Mid(factoredExpression, 2)
         ' A unit coefficient is removed only at the very start, so "1*x+..." becomes "x+...". A
         ' "1*" later in the string stays.
         position = InStr(1, factoredExpression, "1*", CompareMethod.Binary)

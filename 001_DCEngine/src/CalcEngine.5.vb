@@ -755,9 +755,11 @@ Partial Public Class CalcEngine
                             tmp2 = Mid(OriginalExpression, (i + Len("AddFractions(")) + pf_i, 1)
                         End While
                     End If
-                    Dim f As New FractionTerm()
-                    f.setTerm(term)
-                    Dim tmp3 As String = Replace(OriginalExpression, ("AddFractions(" & term) + ")", Cancel(f).getTerm)
+                    Dim f As New FractionTerm(), f2 As New FractionTerm()
+                    ' The two fractions stand on either side of the comma.
+                    f.setTerm(Split(term, ",")(0))
+                    f2.setTerm(Split(term, ",")(1))
+                    Dim tmp3 As String = Replace(OriginalExpression, ("AddFractions(" & term) + ")", AddFractions(f, f2, False).getTerm)
                     Return tmp3
             End Select
 

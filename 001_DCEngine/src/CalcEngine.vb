@@ -623,10 +623,12 @@ FinisIntegral:
             Loop
 
             ' Drops brackets left over from splitting inside a group: "(a*b^2)" yields "(a", which
-            ' becomes "a", and "b" with exponent "2)", which becomes "2".
+            ' becomes "a", and "b" with exponent "2)", which becomes "2"; "(a*b)" yields "b)", which
+            ' becomes "b".
             If (Left(expArr(ik, 0), 1) = "(") And Not Right(expArr(ik, 0), 1) = ")" Then
                 expArr(ik, 0) = Mid(expArr(ik, 0), 2)
             End If
+            If InStr(expArr(ik, 0), "(") = 0 And Right(expArr(ik, 0), 1) = ")" Then expArr(ik, 0) = Left(expArr(ik, 0), Len(expArr(ik, 0)) - 1)
             If Not Left(expArr(ik, 1), 1) = "(" And Right(expArr(ik, 1), 1) = ")" Then expArr(ik, 1) = Left(expArr(ik, 1), Len(expArr(ik, 1)) - 1)
 
 
