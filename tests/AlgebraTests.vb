@@ -8,6 +8,7 @@ Public Class AlgebraTests
     <InlineData("CLT(y-x-x)", "y-2*x")>
     <InlineData("CLT(2*a+3*b-a+b)", "a+4*b")>
     <InlineData("CLT(x^2+3*x^2+y)", "4*x^2+1*y")>
+    <InlineData("CLT(2*x-2*x)", "0")>
     Public Sub CltCollectsLikeTerms(expression As String, expected As String)
         Assert.Equal(expected, Evaluate(expression))
     End Sub
@@ -26,6 +27,7 @@ Public Class AlgebraTests
     <InlineData("Simplify(x*(x+1)+x)", "x^2+2*x")>
     <InlineData("Simplify(2*x+3*y-x)", "x+3*y")>
     <InlineData("Simplify(x-(x+1)*(x-1))", "x-1*x^2+1")>
+    <InlineData("Simplify(x-x)", "0")>
     Public Sub SimplifyMultipliesOutAndCollects(expression As String, expected As String)
         Assert.Equal(expected, Evaluate(expression))
     End Sub

@@ -528,6 +528,8 @@ Partial Public Class CalcEngine
             End If
         Next
         If Left(factoredExpression, 1) = "+" Then factoredExpression = Mid(factoredExpression, 2)
+        ' When every term cancels, nothing is left but 0.
+        If factoredExpression = "" Then factoredExpression = "0"
         ' A unit coefficient is removed only at the very start, so "1*x+..." becomes "x+...". A
         ' "1*" later in the string stays.
         position = InStr(1, factoredExpression, "1*", CompareMethod.Binary)
