@@ -10,6 +10,19 @@ Public Class BigNumberTests
         Assert.Equal(expected, Evaluate(expression))
     End Sub
 
+    <Theory>
+    <InlineData("5bn-5", "0")>
+    <InlineData("-5bn--5", "0")>
+    <InlineData("-5bn+5", "0")>
+    <InlineData("5bn+-5", "0")>
+    <InlineData("0bn+5", "5")>
+    <InlineData("0bn-5", "-5")>
+    <InlineData("5bn--3", "8")>
+    <InlineData("-5bn-3", "-8")>
+    Public Sub AddsAndSubtractsZeroEqualAndOppositeOperands(expression As String, expected As String)
+        Assert.Equal(expected, Evaluate(expression))
+    End Sub
+
     <Fact>
     Public Sub DevideComputesTheSetNumberOfDigits()
         Dim engine As New CalcEngine(False, False, New DCMemory.Memory, 20, ".")

@@ -236,41 +236,45 @@ Partial Public Class CalcEngine
                         Return "serror"
                     End If
 
-                    ' Operand signs pick between c_plus and c_minus. When either operand compares
-                    ' neither Gr nor Sm against 0, no branch runs and nm(node) keeps the left
-                    ' operand.
-                    If (((c_compare(nm(node), 0, False) = Gr)) And ((c_compare(nm(node + 1), 0, False) = Gr))) Then
+                    ' Operand signs pick between c_plus and c_minus. A zero operand goes with the
+                    ' positive ones, and opposite signs of equal magnitude give 0.
+                    If (((c_compare(nm(node), 0, False) <> Sm)) And ((c_compare(nm(node + 1), 0, False) <> Sm))) Then
                         nm(node) = c_plus(nm(node), nm(node + 1))
-                    ElseIf ((c_compare(nm(node), 0, False) = Gr)) And ((c_compare(nm(node + 1), 0, False) = Sm) And (c_compare(nm(node), nm(node + 1), True) = Gr)) Then
+                    ElseIf ((c_compare(nm(node), 0, False) <> Sm)) And ((c_compare(nm(node + 1), 0, False) = Sm) And (c_compare(nm(node), nm(node + 1), True) <> Sm)) Then
                         nm(node) = c_minus(nm(node), nm(node + 1), False)
 
-                    ElseIf ((c_compare(nm(node), 0, False) = Gr)) And ((c_compare(nm(node + 1), 0, False) = Sm) And (c_compare(nm(node), nm(node + 1), True) = Sm)) Then
+                    ElseIf ((c_compare(nm(node), 0, False) <> Sm)) And ((c_compare(nm(node + 1), 0, False) = Sm) And (c_compare(nm(node), nm(node + 1), True) = Sm)) Then
                         nm(node) = c_minus(nm(node + 1), nm(node), True)
 
-                    ElseIf ((c_compare(nm(node), 0, False) = Sm)) And ((c_compare(nm(node + 1), 0, False) = Gr) And (c_compare(nm(node), nm(node + 1), True) = Sm)) Then
+                    ElseIf ((c_compare(nm(node), 0, False) = Sm)) And ((c_compare(nm(node + 1), 0, False) <> Sm) And (c_compare(nm(node), nm(node + 1), True) <> Gr)) Then
                         nm(node) = c_minus(nm(node + 1), nm(node), False)
-                    ElseIf ((c_compare(nm(node), 0, False) = Sm)) And ((c_compare(nm(node + 1), 0, False) = Gr) And (c_compare(nm(node), nm(node + 1), True) = Gr)) Then
+                    ElseIf ((c_compare(nm(node), 0, False) = Sm)) And ((c_compare(nm(node + 1), 0, False) <> Sm) And (c_compare(nm(node), nm(node + 1), True) = Gr)) Then
                         nm(node) = c_minus(nm(node), nm(node + 1), True)
                     ElseIf ((c_compare(nm(node), 0, False) = Sm) And (c_compare(nm(node + 1), 0, False) = Sm)) Then
                         nm(node) = c_plus(nm(node), nm(node + 1))
                     End If
+                    ' c_minus leaves "" for a difference of 0.
+                    If nm(node) = "" Then nm(node) = "0"
                 Case "c021c" 'sub
                     If Not ((isDecimalNumber(nm(node))) And (isDecimalNumber(nm(node + 1)))) Then
                         Return "serror"
                     End If
 
-                    If ((c_compare(nm(node), 0, False) = 0) And (c_compare(nm(node + 1), 0, False) = Sm)) Then
-                        nm(node) = c_minus(nm(node), nm(node + 1), True)
-                    ElseIf ((c_compare(nm(node), 0, False) = Gr) And (c_compare(nm(node + 1), 0, False) = Gr) And (c_compare(nm(node), nm(node + 1), False) = Gr)) Then
+                    ' Opposite signs, a zero counted as positive, add the magnitudes under the left
+                    ' operand's sign; equal signs subtract the smaller magnitude from the larger.
+                    If ((c_compare(nm(node), 0, False) = Sm) Xor (c_compare(nm(node + 1), 0, False) = Sm)) Then
+                        nm(node) = c_plus(nm(node), Replace(nm(node + 1), "-", ""))
+                    ElseIf ((c_compare(nm(node), 0, False) <> Sm) And (c_compare(nm(node + 1), 0, False) <> Sm) And (c_compare(nm(node), nm(node + 1), False) <> Sm)) Then
                         nm(node) = c_minus(nm(node), nm(node + 1), False)
-                    ElseIf ((c_compare(nm(node), 0, False) = Gr) And (c_compare(nm(node + 1), 0, False) = Gr) And (c_compare(nm(node), nm(node + 1), False) = Sm)) Then
+                    ElseIf ((c_compare(nm(node), 0, False) <> Sm) And (c_compare(nm(node + 1), 0, False) <> Sm) And (c_compare(nm(node), nm(node + 1), False) = Sm)) Then
                         nm(node) = c_minus(nm(node + 1), nm(node), True)
                     ElseIf ((c_compare(nm(node), 0, False) = Sm) And (c_compare(nm(node + 1), 0, False) = Sm) And (c_compare(nm(node), nm(node + 1), True) = Gr)) Then
                         nm(node) = c_minus(nm(node), nm(node + 1), True)
 
-                    ElseIf ((c_compare(nm(node), 0, False) = Sm) And (c_compare(nm(node + 1), 0, False) = Sm) And (c_compare(nm(node), nm(node + 1), True) = Sm)) Then
+                    ElseIf ((c_compare(nm(node), 0, False) = Sm) And (c_compare(nm(node + 1), 0, False) = Sm) And (c_compare(nm(node), nm(node + 1), True) <> Gr)) Then
                         nm(node) = c_minus(nm(node + 1), nm(node), False)
                     End If
+                    If nm(node) = "" Then nm(node) = "0"
                 Case "c022c"
                     If Not ((isDecimalNumber(nm(node))) And (isDecimalNumber(nm(node + 1)))) Then
                         Return "serror"
