@@ -26,6 +26,8 @@ Public Class ArithmeticTests
     <InlineData("-5+2*3", "1")>
     <InlineData("4--2", "6")>
     <InlineData("-pi", "-3.14159265358979")>
+    <InlineData("-ln(e)", "-1")>
+    <InlineData("2*-sin(pi/2)", "-2")>
     Public Sub TakesALeadingMinusAsASign(expression As String, expected As String)
         Assert.Equal(expected, Evaluate(expression))
     End Sub

@@ -6,6 +6,8 @@ Public Class ScientificTests
     <InlineData("coth(1)", "1.31303528549933")>
     <InlineData("abs(-3)", "3")>
     <InlineData("ln(e)", "1")>
+    <InlineData("cbrt(-8)", "-2")>
+    <InlineData("arccos(-0.5)", "2.0943951023932")>
     Public Sub EvaluatesFunctionsInRadians(expression As String, expected As String)
         Assert.Equal(expected, Evaluate(expression))
     End Sub
@@ -13,6 +15,12 @@ Public Class ScientificTests
     <Theory>
     <InlineData("sin(30)", "0.5")>
     <InlineData("tan(45)", "1")>
+    <InlineData("arcsin(0.5)", "30")>
+    <InlineData("arccos(0.5)", "60")>
+    <InlineData("arctan(1)", "45")>
+    <InlineData("arccot(1)", "45")>
+    <InlineData("arcsec(2)", "60")>
+    <InlineData("arccsc(2)", "30")>
     Public Sub EvaluatesFunctionsInDegrees(expression As String, expected As String)
         Assert.Equal(expected, Evaluate(expression, degrees:=True))
     End Sub

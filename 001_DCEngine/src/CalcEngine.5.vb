@@ -4,7 +4,7 @@ Partial Public Class CalcEngine
         Dim tmp As String
         Dim oper As Double
         ' Trigonometric and hyperbolic inputs are multiplied by oper. In degree mode 90 becomes
-        ' 90·π/180 = π/2. Inverse functions return radians and are not scaled back.
+        ' 90·π/180 = π/2. Inverse functions divide their result by oper, so they return degrees.
         If degrees Then
             oper = Math.PI / 180
         Else
@@ -112,20 +112,20 @@ Partial Public Class CalcEngine
                     End If
                     ' Arcsine as atan(x/√(1-x²)): x = 0.5 gives atan(0.5774) = π/6. When x = 1 the
                     ' division gives Infinity and atan returns π/2. When |x| > 1 the root is NaN.
-                    nm(node) = Math.Atan(CDbl(nm(node + 1)) / Math.Sqrt(1 - CDbl(nm(node + 1)) ^ 2))
+                    nm(node) = Math.Atan(CDbl(nm(node + 1)) / Math.Sqrt(1 - CDbl(nm(node + 1)) ^ 2)) / oper
                     On Error GoTo er
                 Case "c013c"
                     If Not ((isDecimalNumber(nm(node))) And (isDecimalNumber(nm(node + 1)))) Then
                         Return "serror"
                     End If
-                    ' Arccosine as atan(√(1-x²)/x): x = 0.5 gives atan(1.732) = π/3.
-                    nm(node) = Math.Atan(Math.Sqrt(1 - CDbl(nm(node + 1)) ^ 2) / CDbl(nm(node + 1)))
+                    ' Arccosine: x = 0.5 gives π/3, and x = -0.5 gives 2π/3.
+                    nm(node) = Math.Acos(CDbl(nm(node + 1))) / oper
                     On Error GoTo er
                 Case "c014c"
                     If Not ((isDecimalNumber(nm(node))) And (isDecimalNumber(nm(node + 1)))) Then
                         Return "serror"
                     End If
-                    nm(node) = Math.Atan(CDbl(nm(node + 1)))
+                    nm(node) = Math.Atan(CDbl(nm(node + 1))) / oper
                     On Error GoTo er
                 Case "c015c"
                     If Not ((isDecimalNumber(nm(node))) And (isDecimalNumber(nm(node + 1)))) Then
@@ -367,7 +367,7 @@ Partial Public Class CalcEngine
 
                     ' Inverse cosecant as asin(1/x): x = 2 gives asin(0.5) = π/6. When x = 0, 1/x
                     ' is Infinity and the result is NaN.
-                    nm(node) = Math.Asin(1 / CDbl(nm(node + 1)))
+                    nm(node) = Math.Asin(1 / CDbl(nm(node + 1))) / oper
                     On Error GoTo er
                 Case "c032c"
                     If Not ((isDecimalNumber(nm(node))) And (isDecimalNumber(nm(node + 1)))) Then
@@ -375,7 +375,7 @@ Partial Public Class CalcEngine
                     End If
 
                     ' Inverse secant as acos(1/x): x = 2 gives acos(0.5) = π/3.
-                    nm(node) = Math.Acos(1 / CDbl(nm(node + 1)))
+                    nm(node) = Math.Acos(1 / CDbl(nm(node + 1))) / oper
                     On Error GoTo er
                 Case "c033c"
                     If Not ((isDecimalNumber(nm(node))) And (isDecimalNumber(nm(node + 1)))) Then
@@ -384,7 +384,7 @@ Partial Public Class CalcEngine
 
                     ' Inverse cotangent as atan(1/x): x = 1 gives π/4, and x = 0 gives
                     ' atan(Infinity) = π/2.
-                    nm(node) = Math.Atan(1 / CDbl(nm(node + 1)))
+                    nm(node) = Math.Atan(1 / CDbl(nm(node + 1))) / oper
                     On Error GoTo er
                 Case "c034c"
                     Dim i, parenth As Integer
@@ -460,9 +460,9 @@ Partial Public Class CalcEngine
                         Return "serror"
                     End If
 
-                    ' Cube root as a power of 1/3: 27 gives about 3. A negative base raised to a
-                    ' non-integer power gives NaN.
-                    nm(node) = CDbl(nm(node + 1)) ^ (1 / 3)
+                    ' Cube root as a power of 1/3 of the magnitude, with the operand's sign: 27 gives
+                    ' about 3, and -8 gives -2.
+                    nm(node) = Math.Sign(CDbl(nm(node + 1))) * Math.Abs(CDbl(nm(node + 1))) ^ (1 / 3)
                 Case "c038c"
                     Dim i, parenth As Integer
                     Dim tmp2 As String

@@ -197,7 +197,7 @@ Partial Public Class CalcEngine
         'replaces negative functions not inverse trig or hyperbolic(Absolute,log,ln,factorial), replaces the long name before the short name
         text_from_user = Replace(text_from_user, "-abs", "-1c001c1c007c")
         text_from_user = Replace(text_from_user, "-log[", "-1c001c")
-        text_from_user = Replace(text_from_user, "-ln", "-1c018c")
+        text_from_user = Replace(text_from_user, "-ln", "-1c001c1c018c")
         text_from_user = Replace(text_from_user, "-!", "-1c001cc008c1")
         ' A minus that starts the text is a sign: only it becomes "m", once the rules above have seen it.
         If InStr(1, text_from_user, "-") = 1 Then text_from_user = Replace(text_from_user, "-", "m", 1, 1)
@@ -230,6 +230,14 @@ Partial Public Class CalcEngine
 
         'converts all the other minus '-' to operator, that will be the subtraction binary operator
         text_from_user = Replace(text_from_user, "-", "c004c")
+        ' A sign before a function or a variable becomes -1 times it, as the rules for "-sin" and the
+        ' like do: the function's placeholder stays 1, and the variable keeps a slot of its own.
+        For Each f As String In {"1c006c", "1c007c", "1c010c", "1c011c", "1c012c", "1c013c", "1c014c", "1c015c", "1c018c", "1c028c", "1c029c", "1c030c", "1c037c"}
+            text_from_user = Replace(text_from_user, "m" & f, "m1c001c" & f)
+        Next
+        For p As Integer = Len(text_from_user) - 1 To 1 Step -1
+            If Mid(text_from_user, p, 1) = "m" And AllowedLetterForVariable(Mid(text_from_user, p + 1, 1)) Then text_from_user = Left(text_from_user, p) & "1c001c" & Mid(text_from_user, p + 1)
+        Next
         'Return the minus 'm' symbol to a minus symbol
         text_from_user = Replace(text_from_user, "m", "-")
         'Return the negative exponent symbol
