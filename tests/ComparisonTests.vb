@@ -6,6 +6,8 @@ Public Class ComparisonTests
     <InlineData("5<=5", "1")>
     <InlineData("2!=2", "0")>
     <InlineData("1>0>-1", "1")>
+    <InlineData("3>1+1", "1")>
+    <InlineData("3<=sqr(9)", "1")>
     Public Sub GivesOneOrZero(expression As String, expected As String)
         Assert.Equal(expected, Evaluate(expression))
     End Sub

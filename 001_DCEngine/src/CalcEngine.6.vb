@@ -197,6 +197,7 @@ Partial Public Class CalcEngine
         'replaces negative functions not inverse trig or hyperbolic(Absolute,log,ln,factorial), replaces the long name before the short name
         text_from_user = Replace(text_from_user, "-abs", "-1c001c1c007c")
         text_from_user = Replace(text_from_user, "-log[", "-1c001c")
+        text_from_user = Replace(text_from_user, "mlog[", "m1c001c")
         text_from_user = Replace(text_from_user, "-ln", "-1c001c1c018c")
         text_from_user = Replace(text_from_user, "-!", "-1c001cc008c1")
         ' A minus that starts the text is a sign: only it becomes "m", once the rules above have seen it.

@@ -104,6 +104,8 @@ Partial Public Class CalcEngine
             If Operators(i, 0) = "c018c" Then Operators(i, 1) = Operators(i, 1) + 0.55 'NOTAT
 
             ' Adding 1100 ranks these tokens ahead of every other token at any depth below 1100.
+            ' Subtracting 1100 ranks the comparisons c045c to c050c after every other token, so
+            ' they compare worked-out values.
             If Operators(i, 0) = "c016c" Then Operators(i, 1) = Operators(i, 1) + 1100 'OR
             If Operators(i, 0) = "c017c" Then Operators(i, 1) = Operators(i, 1) + 1100 'XOR
             If Operators(i, 0) = "c019c" Then Operators(i, 1) = Operators(i, 1) + 1100 'AND
@@ -119,12 +121,12 @@ Partial Public Class CalcEngine
             If Operators(i, 0) = "c042c" Then Operators(i, 1) = Operators(i, 1) + 1100 'CYL
             If Operators(i, 0) = "c043c" Then Operators(i, 1) = Operators(i, 1) + 1100 'TBR
             If Operators(i, 0) = "c044c" Then Operators(i, 1) = Operators(i, 1) + 1100 'TBL
-            If Operators(i, 0) = "c045c" Then Operators(i, 1) = Operators(i, 1) + 1100 'BBR
-            If Operators(i, 0) = "c046c" Then Operators(i, 1) = Operators(i, 1) + 1100 'BBL
-            If Operators(i, 0) = "c047c" Then Operators(i, 1) = Operators(i, 1) + 1100 'GRR
-            If Operators(i, 0) = "c048c" Then Operators(i, 1) = Operators(i, 1) + 1100 'GLL
-            If Operators(i, 0) = "c049c" Then Operators(i, 1) = Operators(i, 1) + 1100 'IRR
-            If Operators(i, 0) = "c050c" Then Operators(i, 1) = Operators(i, 1) + 1100 'ILL
+            If Operators(i, 0) = "c045c" Then Operators(i, 1) = Operators(i, 1) - 1100 'BBR
+            If Operators(i, 0) = "c046c" Then Operators(i, 1) = Operators(i, 1) - 1100 'BBL
+            If Operators(i, 0) = "c047c" Then Operators(i, 1) = Operators(i, 1) - 1100 'GRR
+            If Operators(i, 0) = "c048c" Then Operators(i, 1) = Operators(i, 1) - 1100 'GLL
+            If Operators(i, 0) = "c049c" Then Operators(i, 1) = Operators(i, 1) - 1100 'IRR
+            If Operators(i, 0) = "c050c" Then Operators(i, 1) = Operators(i, 1) - 1100 'ILL
             If Operators(i, 0) = "c051c" Then Operators(i, 1) = Operators(i, 1) + 1100 'COMPLEMENT
 
 
