@@ -28,6 +28,7 @@ Public Class ScientificTests
     <Theory>
     <InlineData("log[2]8", "3")>
     <InlineData("-log[2]8", "-3")>
+    <InlineData("2*-log[2]8", "-6")>
     Public Sub TakesTheLogarithmToABase(expression As String, expected As String)
         Assert.Equal(expected, Evaluate(expression))
     End Sub
