@@ -8,6 +8,8 @@ Public Class ArithmeticTests
     <InlineData("2^10", "1024")>
     <InlineData("1e-5*2", "2E-05")>
     <InlineData("pi", "3.14159265358979")>
+    <InlineData("1-2+3*4", "11")>
+    <InlineData("4/cot(1)", "6.2296308986196")>
     Public Sub FollowsPrecedence(expression As String, expected As String)
         Assert.Equal(expected, Evaluate(expression))
     End Sub
@@ -28,6 +30,7 @@ Public Class ArithmeticTests
     <InlineData("-pi", "-3.14159265358979")>
     <InlineData("-ln(e)", "-1")>
     <InlineData("2*-sin(pi/2)", "-2")>
+    <InlineData("8/-(2)", "-4")>
     Public Sub TakesALeadingMinusAsASign(expression As String, expected As String)
         Assert.Equal(expected, Evaluate(expression))
     End Sub

@@ -651,18 +651,10 @@ Partial Public Class CalcEngine
                     Dim comp As Integer = c_compare(nm(node), nm(node + 1), False)
                     If comp = Gr Then
                         If nm(2) <> "" Then
-                            Dim gengine As New CalcEngine(degrees, False, mem, [Float], decimalSeparator)
                             ' Chained comparison: when the test holds and a third operand exists,
-                            ' the text "a>b" is replaced by "b" and the rest is evaluated again.
-                            ' "1>0>-1" becomes "0>-1". This only matches when nm(node) and nm(node
-                            ' + 1) print exactly as they were typed.
-                            Dim exp As String = Replace(OriginalExpression, nm(node) & ">" & nm(node + 1), nm(node + 1))
-                            exp = Replace(exp, My.Computer.Info.InstalledUICulture.NumberFormat.NumberDecimalSeparator, Me.decimalSeparator)
-                            If exp = "NoAns" Then
-                                Return "NoAns"
-                            End If
-                            gengine.PrepareExpression(exp)
-                            Return gengine.Calculate()
+                            ' the right operand goes on as the left operand of the next comparison,
+                            ' so "1>0>-1" goes on as "0>-1".
+                            nm(node) = nm(node + 1)
                         Else
                             Return 1
                         End If
@@ -673,14 +665,7 @@ Partial Public Class CalcEngine
                     Dim comp As Integer = c_compare(nm(node), nm(node + 1), False)
                     If comp = Sm Then
                         If nm(2) <> "" Then
-                            Dim gengine As New CalcEngine(degrees, False, mem, [Float], decimalSeparator)
-                            Dim exp As String = Replace(OriginalExpression, nm(node) & "<" & nm(node + 1), nm(node + 1))
-                            exp = Replace(exp, My.Computer.Info.InstalledUICulture.NumberFormat.NumberDecimalSeparator, Me.decimalSeparator)
-                            If exp = "NoAns" Then
-                                Return "NoAns"
-                            End If
-                            gengine.PrepareExpression(exp)
-                            Return gengine.Calculate()
+                            nm(node) = nm(node + 1)
                         Else
                             Return 1
                         End If
@@ -704,17 +689,10 @@ Partial Public Class CalcEngine
                     End If
                 Case "c049c" 'greater than or equal to
                     Dim comp As Integer = c_compare(nm(node), nm(node + 1), False)
-                    ' Gr or Eq both count as true. The chain rewrite targets the ">=" text.
+                    ' Gr or Eq both count as true.
                     If comp = Gr Or comp = Eq Then
                         If nm(2) <> "" Then
-                            Dim gengine As New CalcEngine(degrees, False, mem, [Float], decimalSeparator)
-                            Dim exp As String = Replace(OriginalExpression, nm(node) & ">=" & nm(node + 1), nm(node + 1))
-                            exp = Replace(exp, My.Computer.Info.InstalledUICulture.NumberFormat.NumberDecimalSeparator, Me.decimalSeparator)
-                            If exp = "NoAns" Then
-                                Return "NoAns"
-                            End If
-                            gengine.PrepareExpression(exp)
-                            Return gengine.Calculate()
+                            nm(node) = nm(node + 1)
                         Else
                             Return 1
                         End If
@@ -725,14 +703,7 @@ Partial Public Class CalcEngine
                     Dim comp As Integer = c_compare(nm(node), nm(node + 1), False)
                     If comp = Sm Or comp = Eq Then
                         If nm(2) <> "" Then
-                            Dim gengine As New CalcEngine(degrees, False, mem, [Float], decimalSeparator)
-                            Dim exp As String = Replace(OriginalExpression, nm(node) & "<=" & nm(node + 1), nm(node + 1))
-                            exp = Replace(exp, My.Computer.Info.InstalledUICulture.NumberFormat.NumberDecimalSeparator, Me.decimalSeparator)
-                            If exp = "NoAns" Then
-                                Return "NoAns"
-                            End If
-                            gengine.PrepareExpression(exp)
-                            Return gengine.Calculate()
+                            nm(node) = nm(node + 1)
                         Else
                             Return 1
                         End If

@@ -82,6 +82,8 @@ Partial Public Class CalcEngine
         text_from_user = varMultReplace(text_from_user)
         'replaces minus (-) that will mark the beggining of a negative number with the letter "m"
         'replaces minus that will mark that the next will be a negative number with the parenthesis around with 1*(-5)
+        ' After a "/" the sign divides, so the written order gives a/(-1*b) as a/-1/b.
+        text_from_user = Replace(text_from_user, "/-(", "/-1c002c(")
         text_from_user = Replace(text_from_user, "-(", "-1c001c(")
         ' Protects the minus in an exponent such as "1e-5" from being coded as subtraction further
         ' down; "en" is turned back into "E-" at the end.
@@ -124,6 +126,12 @@ Partial Public Class CalcEngine
         text_from_user = Replace(text_from_user, "/", "c002c")
         text_from_user = Replace(text_from_user, "+", "c003c")
         text_from_user = Replace(text_from_user, "^", "c005c")
+        ' After a "/", also behind a sign "m", a name coded as 1/f or 1*f takes the other operator,
+        ' so the written order gives a/(1/f) as a/1*f and a/(1*f) as a/1/f.
+        For Each f As String In {"coth 1c001c1c030c", "sech 1c001c1c029c", "csch 1c001c1c028c", "sec 1c001c1c010c", "csc 1c001c1c011c", "cot 1c001c1c015c", "arccsc 1c002c1c031c", "arcsec 1c002c1c032c", "arccot 1c002c1c033c"}
+            text_from_user = Replace(text_from_user, "c002c" & Split(f)(0), "c002c" & Split(f)(1))
+            text_from_user = Replace(text_from_user, "c002cm" & Split(f)(0), "c002cm" & Split(f)(1))
+        Next
 
         'Step 2.5
         'replaces the temp negative inverse hyperbolic functions after 2 but before 3, replace the long name before the short name
@@ -197,6 +205,7 @@ Partial Public Class CalcEngine
         'replaces negative functions not inverse trig or hyperbolic(Absolute,log,ln,factorial), replaces the long name before the short name
         text_from_user = Replace(text_from_user, "-abs", "-1c001c1c007c")
         text_from_user = Replace(text_from_user, "-log[", "-1c001c")
+        text_from_user = Replace(text_from_user, "c002cmlog[", "c002cm1c002c")
         text_from_user = Replace(text_from_user, "mlog[", "m1c001c")
         text_from_user = Replace(text_from_user, "-ln", "-1c001c1c018c")
         text_from_user = Replace(text_from_user, "-!", "-1c001cc008c1")
@@ -233,11 +242,13 @@ Partial Public Class CalcEngine
         text_from_user = Replace(text_from_user, "-", "c004c")
         ' A sign before a function or a variable becomes -1 times it, as the rules for "-sin" and the
         ' like do: the function's placeholder stays 1, and the variable keeps a slot of its own.
+        ' After a "/" it is -1 divided by, so the written order gives a/(-1*f) as a/-1/f.
         For Each f As String In {"1c006c", "1c007c", "1c010c", "1c011c", "1c012c", "1c013c", "1c014c", "1c015c", "1c018c", "1c028c", "1c029c", "1c030c", "1c037c"}
+            text_from_user = Replace(text_from_user, "c002cm" & f, "c002cm1c002c" & f)
             text_from_user = Replace(text_from_user, "m" & f, "m1c001c" & f)
         Next
         For p As Integer = Len(text_from_user) - 1 To 1 Step -1
-            If Mid(text_from_user, p, 1) = "m" And AllowedLetterForVariable(Mid(text_from_user, p + 1, 1)) Then text_from_user = Left(text_from_user, p) & "1c001c" & Mid(text_from_user, p + 1)
+            If Mid(text_from_user, p, 1) = "m" And AllowedLetterForVariable(Mid(text_from_user, p + 1, 1)) Then text_from_user = Left(text_from_user, p) & If(Right(Left(text_from_user, p - 1), 5) = "c002c", "1c002c", "1c001c") & Mid(text_from_user, p + 1)
         Next
         'Return the minus 'm' symbol to a minus symbol
         text_from_user = Replace(text_from_user, "m", "-")

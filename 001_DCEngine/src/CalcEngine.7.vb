@@ -154,17 +154,18 @@ Partial Public Class CalcEngine
         Dim k As String
 
         For i = 0 To ns - 1
-            For j = 0 To ns - 1
-                i2 = Double.Parse(Operators(i, 1))
-                j2 = Double.Parse(Operators(j, 1))
+            For j = 0 To ns - 2
+                i2 = Double.Parse(Operators(j, 1))
+                j2 = Double.Parse(Operators(j + 1, 1))
 
-                ' Swapping whenever a later row weighs more leaves the heaviest rows first; column
-                ' 2 still records each token's original position.
-                If i2 < j2 And i < j Then
+                ' Swapping neighbouring rows whenever the later one weighs more leaves the heaviest
+                ' rows first, and rows of equal weight in their written order; column 2 still
+                ' records each token's original position.
+                If i2 < j2 Then
                     For ti = 0 To 2
-                        k = Operators(i, ti)
-                        Operators(i, ti) = Operators(j, ti)
-                        Operators(j, ti) = k
+                        k = Operators(j, ti)
+                        Operators(j, ti) = Operators(j + 1, ti)
+                        Operators(j + 1, ti) = k
                     Next ti
 
                 End If
