@@ -10,6 +10,9 @@ Public Class ArithmeticTests
     <InlineData("pi", "3.14159265358979")>
     <InlineData("1-2+3*4", "11")>
     <InlineData("4/cot(1)", "6.2296308986196")>
+    <InlineData("(1+(1))*3", "6")>
+    <InlineData("(1-sqr(4))*4", "-4")>
+    <InlineData("e-1", "1.71828182845905")>
     Public Sub FollowsPrecedence(expression As String, expected As String)
         Assert.Equal(expected, Evaluate(expression))
     End Sub

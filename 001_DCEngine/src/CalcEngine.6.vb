@@ -86,8 +86,11 @@ Partial Public Class CalcEngine
         text_from_user = Replace(text_from_user, "/-(", "/-1c002c(")
         text_from_user = Replace(text_from_user, "-(", "-1c001c(")
         ' Protects the minus in an exponent such as "1e-5" from being coded as subtraction further
-        ' down; "en" is turned back into "E-" at the end.
-        text_from_user = Replace(text_from_user, "e-", "en")
+        ' down; "en" is turned back into "E-" at the end. Only an "e" after a digit or a decimal
+        ' point is an exponent; any other "e-" is the constant or a name before a subtraction.
+        For Each d As Char In "0123456789."
+            text_from_user = Replace(text_from_user, d & "e-", d & "en")
+        Next
 
         'replaces the minus before a bracket with a negative 1 and multiply and minuses before other characters
         'if script fails check if it cause any residual negative numbers with no 1 or not wanted 1's and the corresponding multiplication sisgn 
