@@ -91,7 +91,8 @@ Public Class Memory
 
     Public Sub DeleteMem(ByVal name As String)
         Dim i, j As Integer
-        For i = 0 To lastMemIndex - 1
+        ' Walks from the last row down, so the rows that a deletion moves up were already checked.
+        For i = lastMemIndex - 1 To 0 Step -1
             If memory(i, 1) = name Then
                 lastMemIndex -= 1
                 For j = i To lastMemIndex - 1
