@@ -13,6 +13,7 @@ Public Class ArithmeticTests
     <InlineData("(1+(1))*3", "6")>
     <InlineData("(1-sqr(4))*4", "-4")>
     <InlineData("e-1", "1.71828182845905")>
+    <InlineData("1E3", "1000")>
     Public Sub FollowsPrecedence(expression As String, expected As String)
         Assert.Equal(expected, Evaluate(expression))
     End Sub

@@ -6,6 +6,8 @@ Public Class BigNumberTests
     <InlineData("-5bn+3", "-2")>
     <InlineData("99999999999999999999bn*99", "9899999999999999999901")>
     <InlineData("1bn/3", "0,33333333333333333333")>
+    <InlineData("1bn/20", "0,05")>
+    <InlineData("1bn/101", "0,00990099009900990099")>
     Public Sub ComputesWholeNumbersDigitByDigit(expression As String, expected As String)
         Assert.Equal(expected, Evaluate(expression))
     End Sub
@@ -19,6 +21,7 @@ Public Class BigNumberTests
     <InlineData("0bn-5", "-5")>
     <InlineData("5bn--3", "8")>
     <InlineData("-5bn-3", "-8")>
+    <InlineData("1.5bn+-1.55", "-0,05")>
     Public Sub AddsAndSubtractsZeroEqualAndOppositeOperands(expression As String, expected As String)
         Assert.Equal(expected, Evaluate(expression))
     End Sub
@@ -35,6 +38,7 @@ Public Class BigNumberTests
     <InlineData("1.5bn-1", "0,5")>
     <InlineData("2.5bn*2", "5,0")>
     <InlineData("10.5bn/2", "5,25")>
+    <InlineData("5bn/0.25", "20")>
     Public Sub TakesDecimalsWithAPoint(expression As String, expected As String)
         Assert.Equal(expected, Evaluate(expression))
     End Sub

@@ -22,6 +22,18 @@ Public Class MemoryTests
     End Sub
 
     <Fact>
+    Public Sub DeletingANameRemovesEveryRowWithIt()
+        Dim memory As New DCMemory.Memory
+        For Each entry As String() In {({"1", "k"}), ({"2", "k"}), ({"3", "x"}), ({"4", "k"})}
+            memory.add_mem(entry(0), entry(1))
+        Next
+        memory.DeleteMem("k")
+        Assert.Equal(1, memory.getLastMemIndex())
+        Assert.False(memory.isValidName("k"))
+        Assert.Equal("3", memory.getMemory("x"))
+    End Sub
+
+    <Fact>
     Public Sub EngineAddsAndReadsMemories()
         Dim memory As New DCMemory.Memory
         Dim engine As New CalcEngine(False, False, memory, 20, ".")

@@ -10,13 +10,17 @@ Public Class PlotTests
     End Sub
 
     <Theory>
-    <InlineData(-0.1, 0.1, True)>
-    <InlineData(-0.3, -0.1, False)>
-    Public Sub GraphingFlagsAnAsymptoteBetweenSamples(first As Double, second As Double, expected As Boolean)
-        Dim engine As New CalcEngine(False, True, New DCMemory.Memory, 20, ".")
-        For Each x As Double In {first, second}
+    <InlineData(False, "1/-0.1", "1/0.1", True)>
+    <InlineData(False, "1/-0.3", "1/-0.1", False)>
+    <InlineData(True, "tan(80)", "tan(100)", True)>
+    <InlineData(True, "tan(10)", "tan(20)", False)>
+    Public Sub GraphingFlagsAnAsymptoteBetweenSamples(degrees As Boolean, first As String, second As String, expected As Boolean)
+        Dim engine As New CalcEngine(degrees, True, New DCMemory.Memory, 20, ".")
+        engine.setPwidth(100)
+        engine.setPcellsize(10)
+        For Each x As String In {first, second}
             engine.clearTemp()
-            engine.PrepareExpression("1/" & x.ToString(Globalization.CultureInfo.InvariantCulture))
+            engine.PrepareExpression(x)
             engine.Calculate()
         Next
         Assert.Equal(expected, engine.AssymptoteFlag())

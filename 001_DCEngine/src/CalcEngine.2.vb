@@ -43,12 +43,13 @@ Partial Public Class CalcEngine
             For l = 0 To i - 1
                 If (k <> l) Then
                     If (unorderedProducts(k, 0) = unorderedProducts(l, 0)) And ((unorderedProducts(k, 0) <> "") And (unorderedProducts(l, 0) <> "")) Then
-                        ' Column 2 holds the operator written before that factor. A "*" adds
-                        ' exponents and a "/" subtracts them, so "x^2*x^3" gives CLT("2+3")
-                        ' and "x^5/x^2" gives CLT("5-2") for the first x.
-                        If unorderedProducts(l, 2) = "*" Then
+                        ' Column 2 holds the operator written before that factor, and the
+                        ' merged row keeps row k's. The same operator before both adds the
+                        ' exponents and different ones subtract them, so "x^2*x^3" gives
+                        ' CLT("2+3"), "x^5/x^2" gives CLT("5-2") and "y/x*x" gives CLT("1-1").
+                        If (unorderedProducts(l, 2) = "/") = (unorderedProducts(k, 2) = "/") Then
                             exponentExpression = unorderedProducts(k, 1) & "+" & unorderedProducts(l, 1)
-                        ElseIf unorderedProducts(l, 2) = "/" Then
+                        Else
                             exponentExpression = unorderedProducts(k, 1) & "-" & unorderedProducts(l, 1)
                         End If
                         ' The merged exponent stays on row k, and row l is dropped below. The
@@ -66,6 +67,8 @@ Partial Public Class CalcEngine
                             unorderedProducts(m + 1, 1) = ""
                             unorderedProducts(m + 1, 2) = ""
                         Next
+                        ' The row moved up into l is compared on the next pass.
+                        l -= 1
                     End If
                 End If
             Next
@@ -79,8 +82,8 @@ Partial Public Class CalcEngine
                 newExpression &= unorderedProducts(l, 0) + "^" + unorderedProducts(l, 1) + unorderedProducts(l + 1, 2)
             End If
         Next
-        ' Exponent 1 is not written, so "x^1*y^2" becomes "x*y^2".
-        newExpression = Replace(newExpression, "^1", "")
+        ' Exponent 1 is not written, so "x^1*y^2" becomes "x*y^2", while "x^12" stays.
+        newExpression = Regex.Replace(newExpression, "\^1(?![0-9.,])", "")
         ' A leading unit factor is removed only when it stands at the very start, so "1*x"
         ' becomes "x".
         a = InStr(1, newExpression, "1*")
@@ -234,13 +237,13 @@ Partial Public Class CalcEngine
             numerator = numerator + mynumeratorProdukts(x, 0) + "^" + mynumeratorProdukts(x, 1) + mynumeratorProdukts(x + 1, 2)
             x = x + 1
         Loop
-        numerator = Replace(numerator, "^1", "")
+        numerator = Regex.Replace(numerator, "\^1(?![0-9.,])", "")
         x = 0
         Do While mydenumeratorProdukts(x, 0) <> ""
             denumerator = denumerator + mydenumeratorProdukts(x, 0) + "^" + mydenumeratorProdukts(x, 1) + mydenumeratorProdukts(x + 1, 2)
             x = x + 1
         Loop
-        denumerator = Replace(denumerator, "^1", "")
+        denumerator = Regex.Replace(denumerator, "\^1(?![0-9.,])", "")
 
         ' A leading "1*" is removed only at the start, so a cancelled first factor disappears
         ' while a lone "1" stays.
@@ -495,15 +498,17 @@ Partial Public Class CalcEngine
         numerator1 = fraction2.getNumerator
         denumerator1 = fraction2.getDenumerator
         Dim returnTerm As New CalcEngine.FractionTerm
+        ' A part that is a sum is bracketed, so the product takes all of it.
+        Dim part = Function(text As String) If(DoSums(text)(1, 0) <> "", "(" & text & ")", text)
         If subtraction = False Then
             ' Cross-multiplication without searching for a common denominator: a/b ± c/d gives
             ' (d*a ± b*c)/(b*d). For "1/2" and "3/4" the numerator text is "4*1+2*3" and the
-            ' denominator text is "2*4".
-            denumerator2 = denumerator & "*" & denumerator1
-            numerator2 = denumerator1 & "*" & numerator & "+" & denumerator & "*" & numerator1
+            ' denominator text is "2*4"; for "1/(x+1)" or "1/x+1" and "1/2" it is "2*1+(x+1)*1".
+            denumerator2 = part(denumerator) & "*" & part(denumerator1)
+            numerator2 = part(denumerator1) & "*" & part(numerator) & "+" & part(denumerator) & "*" & part(numerator1)
         Else
-            denumerator2 = denumerator & "*" & denumerator1
-            numerator2 = denumerator1 & "*" & numerator & "-" & denumerator & "*" & numerator1
+            denumerator2 = part(denumerator) & "*" & part(denumerator1)
+            numerator2 = part(denumerator1) & "*" & part(numerator) & "-" & part(denumerator) & "*" & part(numerator1)
         End If
         returnTerm.setTerm(numerator2 & "/" & denumerator2)
         Return returnTerm
@@ -518,11 +523,12 @@ Partial Public Class CalcEngine
         arrayExpression = doProducts(expression)
         While arrayExpression(i, 0) <> ""
             ' The exponent text must convert with CDbl. Running the loop from 0 to n - 2
-            ' appends n - 1 copies, so "x^3" becomes "x*x*x".
+            ' appends n - 1 copies, so "x^3" becomes "x*x*x"; after a "/" the copies divide
+            ' too, so "y/x^2" becomes "y/x/x".
             If CDbl(arrayExpression(i, 1)) > 1 Then
                 compute = arrayExpression(i, 0)
                 For k = 0 To CType((CDbl(arrayExpression(i, 1)) - 2), Integer)
-                    arrayExpression(i, 0) = arrayExpression(i, 0) & "*" & compute
+                    arrayExpression(i, 0) = arrayExpression(i, 0) & If(arrayExpression(i, 2) = "/", "/", "*") & compute
                 Next
                 arrayExpression(i, 1) = "1"
             End If

@@ -12,6 +12,8 @@ Partial Public Class CalcEngine
         Dim start As Integer
         Dim x As Integer
         Dim done As Boolean
+        ' 0 would divide by 2 forever; like 1, it stands for itself.
+        If Prime_Num = 0 Then Return "0"
         Do While Not done
             ' Dividing as Double and comparing with Fix tests divisibility, so the CInt below only
             ' ever converts an exact quotient.
@@ -83,12 +85,13 @@ Partial Public Class CalcEngine
             Dim iw As Integer = 0
             While prod(iw, 0) <> ""
                 ' Integer factors are expanded into primes so that each prime can be tested on its
-                ' own as a common factor; for example, 12 becomes "2*2*3".
+                ' own as a common factor; for example, 12 becomes "2*2*3". Each prime takes the
+                ' factor's exponent, so 12^2 becomes "2^2*2^2*3^2".
                 If isInteger(prod(iw, 0)) Then
-                    prod(iw, 0) = PrimeFactors(prod(iw, 0))
+                    prod(iw, 0) = Replace(PrimeFactors(prod(iw, 0)), "*", "^" + prod(iw, 1) + "*")
                 End If
                 Nexpression(increment, 0) = Nexpression(increment, 0) + prod(iw, 0) + "^" + prod(iw, 1) + prod(iw + 1, 2)
-                Nexpression(increment, 0) = Replace(Nexpression(increment, 0), "^1", "")
+                Nexpression(increment, 0) = Regex.Replace(Nexpression(increment, 0), "\^1(?![0-9.,])", "")
                 iw = iw + 1
             End While
             increment = increment + 1
@@ -110,11 +113,14 @@ Partial Public Class CalcEngine
                 term.setTerm(Nexpression(f, 0) + "/" + prod(iz, 0))
                 Factors(f, 0) = Cancel(term).FractionToString
                 Factors(f, 1) = Nexpression(f, 1)
-                If Factors(f, 0) <> term.FractionToString Then
-                    ' The sentinel ends the inner loop. After Next, f is beyond increment + 10,
-                    ' and that is how the code below tells this exit from a normal finish. Setting
-                    ' iz the same way ends the outer loop with fraction still holding the
-                    ' candidate.
+                ' A term that the candidate does not divide stays as it was and ends the search
+                ' for this candidate, leaving f below increment.
+                If Factors(f, 0) = term.FractionToString Then Exit For
+                If f = increment - 1 Then
+                    ' Every term was divided. The sentinel ends the inner loop. After Next, f is
+                    ' beyond increment + 10, and that is how the code below tells this exit from a
+                    ' normal finish. Setting iz the same way ends the outer loop with fraction still
+                    ' holding the candidate.
                     f = increment + 100
                 End If
             Next
@@ -338,10 +344,11 @@ Partial Public Class CalcEngine
                 ElseIf nexchar = ")" Then
                     ' A bracket closing at the depth where a variable was seen is treated as a
                     ' factor. The loop first steps outward past groups that are directly bordered
-                    ' by + or -, because those are sums rather than factors of the term.
+                    ' by + or -, because those are sums rather than factors of the term. Only the
+                    ' group that closes here is checked after its bracket.
                     If l = NumberOfDistributedTimesSigns Then
                         Do
-                            If Mid(Terms(count, 0), (count2 + 1), 1) = "+" Or Mid(Terms(count, 0), (count2 + 1), 1) = "-" Then
+                            If NumberOfDistributedTimesSigns = l AndAlso (Mid(Terms(count, 0), (count2 + 1), 1) = "+" Or Mid(Terms(count, 0), (count2 + 1), 1) = "-") Then
                                 NumberOfDistributedTimesSigns = NumberOfDistributedTimesSigns - 1
                             ElseIf DistributedTimesPositions(NumberOfDistributedTimesSigns) > 1 AndAlso (Mid(Terms(count, 0), (DistributedTimesPositions(NumberOfDistributedTimesSigns) - 1), 1) = "+" Or Mid(Terms(count, 0), (DistributedTimesPositions(NumberOfDistributedTimesSigns) - 1), 1) = "-") Then
                                 NumberOfDistributedTimesSigns = NumberOfDistributedTimesSigns - 1
@@ -349,6 +356,9 @@ Partial Public Class CalcEngine
                                 Exit Do
                             End If
                         Loop
+                    End If
+                    ' A group stepped out of is taken whole at its own closing bracket, further on.
+                    If l = NumberOfDistributedTimesSigns Then
 
                         Terms(count, 2) = Terms(count, 2) + Mid(Terms(count, 0), DistributedTimesPositions(NumberOfDistributedTimesSigns), (count2 - DistributedTimesPositions(NumberOfDistributedTimesSigns) + 1))
                         t2 = Mid(Terms(count, 0), DistributedTimesPositions(NumberOfDistributedTimesSigns), (count2 - DistributedTimesPositions(NumberOfDistributedTimesSigns) + 1))
@@ -358,7 +368,8 @@ Partial Public Class CalcEngine
                             t2 = t2 + "^"
                             count2 = count2 + 2
                             interim = Mid(Terms(count, 0), count2, 1)
-                            Do Until interim = "*" Or interim = "/" Or interim = "+" Or interim = "-" Or interim = "" And d = 0
+                            d = 0
+                            Do Until (interim = "*" Or interim = "/" Or interim = "+" Or interim = "-" Or interim = "") And d = 0
                                 Terms(count, 2) = Terms(count, 2) + interim
                                 t2 = t2 + interim
                                 count2 = count2 + 1
@@ -426,7 +437,7 @@ Partial Public Class CalcEngine
                                     ' Stepping back one leaves count2 on the last exponent
                                     ' character. The check below then sees the following * or /,
                                     ' and the For's Next lands on the delimiter.
-                                    If interim = "*" Or interim = "/" Or interim = "+" Or interim = "-" Or interim = "" And d = 0 Then
+                                    If (interim = "*" Or interim = "/" Or interim = "+" Or interim = "-" Or interim = "") And d = 0 Then
                                         count2 = count2 - 1
                                     End If
                                 Loop

@@ -135,9 +135,9 @@ Partial Public Class CalcEngine
                 arr1.Add(temp2)
             End If
         End While
-        ' For x^2,x,0,1 this builds abs(AppIntegral(0,1,x,(x^2)-(x))). abs wraps the whole
-        ' integral, so where the curves cross, the signed parts offset each other.
-        expr = "abs(AppIntegral(" & arr1(2) & "," & arr1(3) & ",x,(" & arr1(0) & ")-(" & arr1(1) & ")))"
+        ' For x^2,x,0,1 this builds abs(AppIntegral(0,1,x,abs((x^2)-(x)))). The inner abs keeps
+        ' the parts where the curves cross from offsetting each other.
+        expr = "abs(AppIntegral(" & arr1(2) & "," & arr1(3) & ",x,abs((" & arr1(0) & ")-(" & arr1(1) & "))))"
         ec1.PrepareExpression(expr)
         Return ec1.Calculate
     End Function
@@ -169,10 +169,11 @@ Partial Public Class CalcEngine
     ''' lower case.
     ''' </summary>
     Private Function ReplaceAllowedLetterForVariable(ByVal expression As String, ByVal rplace As String) As String
-        Dim i As Integer = 1, l As String
+        ' The letters are read from the text as it came in, since each Replace may lengthen it.
+        Dim i As Integer = 1, l As String, letters As String = LCase(expression)
         expression = LCase(expression)
-        For i = 1 To Len(expression)
-            l = Mid(expression, i, 1)
+        For i = 1 To Len(letters)
+            l = Mid(letters, i, 1)
             If AllowedLetterForVariable(l) Then
                 expression = Replace(expression, l, rplace)
             End If

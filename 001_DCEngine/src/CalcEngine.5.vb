@@ -94,8 +94,9 @@ Partial Public Class CalcEngine
                     If nm(node) = "e" Then
                         nm(node) = Math.Log(CDbl(nm(node + 1)))
                         z1comp = True
+                    Else
+                        nm(node) = Math.Log(CDbl(nm(node + 1))) / Math.Log(CDbl(nm(node)))
                     End If
-                    nm(node) = Math.Log(CDbl(nm(node + 1))) / Math.Log(CDbl(nm(node)))
                 Case "c010c"
                     If Not ((isDecimalNumber(nm(node))) And (isDecimalNumber(nm(node + 1)))) Then
                         Return "serror"
@@ -136,10 +137,11 @@ Partial Public Class CalcEngine
                         Dim pp As Integer
                         For pp = (-pWidth / cx) / 2 To ((pWidth / cx) / 2)
                             ' e holds the previous sample's angle. For each odd number 1 + 2pp in
-                            ' the visible range, the flag is set when the scaled absolute angle of
-                            ' the previous and current samples lie on opposite sides of it, or the
-                            ' current one equals it. These are the points where tan has a pole.
-                            If ((((Math.Abs(e / (Math.PI / 2 * oper))) < (1 + 2 * pp)) And ((Math.Abs(CDbl(nm(node + 1)) * oper / (Math.PI / 2 * oper))) > (1 + 2 * pp)))) Or ((Math.Abs(e / (Math.PI / 2 * oper)) > 1 + 2 * pp) And ((Math.Abs(CDbl(nm(node + 1)) * oper / (Math.PI / 2 * oper))) < (1 + 2 * pp))) Or ((Math.Abs(CDbl(nm(node + 1)) * oper / (Math.PI / 2 * oper))) = 1 + 2 * pp) Then
+                            ' the visible range, the flag is set when the absolute angle in radians
+                            ' over π/2 of the previous and current samples lie on opposite sides of
+                            ' it, or the current one equals it. These are the points where tan has
+                            ' a pole.
+                            If ((((Math.Abs(e / (Math.PI / 2))) < (1 + 2 * pp)) And ((Math.Abs(CDbl(nm(node + 1)) * oper / (Math.PI / 2))) > (1 + 2 * pp)))) Or ((Math.Abs(e / (Math.PI / 2)) > 1 + 2 * pp) And ((Math.Abs(CDbl(nm(node + 1)) * oper / (Math.PI / 2))) < (1 + 2 * pp))) Or ((Math.Abs(CDbl(nm(node + 1)) * oper / (Math.PI / 2))) = 1 + 2 * pp) Then
                                 assymptote = True
                             End If
                         Next pp
@@ -359,6 +361,9 @@ Partial Public Class CalcEngine
                     End If
                     nm(node) = Math.Cosh(CDbl(nm(node + 1)) * oper)
                 Case "c030c"
+                    If Not ((isDecimalNumber(nm(node))) And (isDecimalNumber(nm(node + 1)))) Then
+                        Return "serror"
+                    End If
                     nm(node) = Math.Tanh(CDbl(nm(node + 1)) * oper)
                 Case "c031c"
                     If Not ((isDecimalNumber(nm(node))) And (isDecimalNumber(nm(node + 1)))) Then

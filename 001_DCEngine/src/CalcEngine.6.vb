@@ -59,18 +59,20 @@ Partial Public Class CalcEngine
         expression = Replace(expression, "0t", "0*t")
         expression = Replace(expression, "pit", "pi*t")
         expression = Replace(expression, "t(", "t*(")
-        ' Function names that end in t keep their bracket.
+        ' Function names that end in t or x keep their bracket.
         expression = Replace(expression, "cbrt*(", "cbrt(")
         expression = Replace(expression, "cot*(", "cot(")
+        expression = Replace(expression, "plot*(", "plot(")
+        expression = Replace(expression, "clt*(", "clt(")
+        expression = Replace(expression, "max*(", "max(")
 
         Return expression
     End Function
     Public Sub PrepareExpression(ByVal text_from_user As String)
         'Step 1: replace confusing characters
         text_from_user = Replace(text_from_user, vbCrLf, "")
-        text_from_user.TrimStart()
-        ' Saved before any rewriting, so the comparison further down can tell whether anything was
-        ' replaced.
+        text_from_user = text_from_user.TrimStart()
+        ' Saved before any rewriting, so the named functions read their arguments as typed.
         OriginalExpression = text_from_user
         ' The input must not be empty, since Substring(0, 1) throws on an empty string. A leading
         ' operator continues from the last answer, e.g. "+5" with last answer 3 becomes "3+5".
@@ -259,7 +261,7 @@ Partial Public Class CalcEngine
         text_from_user = Replace(text_from_user, "en", "E-")
         ' An input with no operator at all gets "+0" appended, e.g. "5" becomes "5c003c0", so the
         ' next step always receives at least one operator.
-        If text_from_user = OriginalExpression Then text_from_user = text_from_user + "c003c0"
+        If Not text_from_user Like "*c0##c*" Then text_from_user = text_from_user + "c003c0"
         'Replace the last answer to the respective number
 
         text_from_user = Replace(text_from_user, "ans", mem.LastMem())

@@ -142,10 +142,10 @@ Partial Public Class CalcEngine
 
         'To add a comma in case that the numbers are whole numbers, and to align the comma at the same index
         Dim start As Integer = 1
-        If InStr(start, number1, ",") = 0 Then number1 = number1 + ",0"
-        If InStr(start, number2, ",") = 0 Then number2 = number2 + ",0"
         number1 = Replace(number1, ".", ",")
         number2 = Replace(number2, ".", ",")
+        If InStr(start, number1, ",") = 0 Then number1 = number1 + ",0"
+        If InStr(start, number2, ",") = 0 Then number2 = number2 + ",0"
         ' Leading zeros are stripped so the comma position reflects the length of the whole part.
         ' A comma further right then means the larger magnitude. Example: "007,5" against "12,0"
         ' puts the commas at 2 and 3, so number2 is greater.
@@ -156,6 +156,10 @@ Partial Public Class CalcEngine
         While Left(number2, 1) = "0"
             number2 = Microsoft.VisualBasic.Right(number2, Microsoft.VisualBasic.Len(number2) - 1)
         End While
+        ' Zeros after the last decimal keep the value and give both numbers the same length, so the
+        ' digit loops below reach every decimal of either number.
+        number1 = number1.PadRight(Len(number2), "0"c)
+        number2 = number2.PadRight(Len(number1), "0"c)
 
         Dim comma As Integer
         For n = 0 To Len(number1) - 1
@@ -368,11 +372,11 @@ Partial Public Class CalcEngine
         number1 = Replace(CStr(number1), "-", "")
         number2 = Replace(CStr(number2), "-", "")
 
-        Dim result As Object = number1
+        Dim result As Object = 1
 
-        ' The base is multiplied in number2 - 1 times, so 3^4 gives 9, 27, 81. The sign of either
-        ' operand is discarded.
-        For i As Object = 1 To number2 - 1
+        ' The base is multiplied in number2 times, so 3^4 gives 3, 9, 27, 81 and 3^0 gives 1. The
+        ' sign of either operand is discarded.
+        For i As Object = 1 To CInt(number2)
             result = multipl(CStr(result), CStr(number1), False)
         Next i
         Return result
@@ -421,7 +425,8 @@ Partial Public Class CalcEngine
                 numbr1 = Left(numbr1, Len(numbr1) - 1)
             End If
 
-            numbr2 = Replace(numbr2, ",", "")
+            ' Zeros left in front, as from "0,25", would make the first window too wide.
+            numbr2 = Replace(numbr2, ",", "").TrimStart("0"c)
         End If
 
         'moving the comma number
@@ -434,11 +439,13 @@ Partial Public Class CalcEngine
         ' When the whole part is smaller than the divisor, the quotient starts with "0".
         If c_compare(nr2, numbr2, False) = 2 Then result = "0"
         result = result & devision(nr2, numbr2, False)
-        cd = public_buf_for_devision + cd
+        ' The remainder, padded in front to the divisor's length, goes before the decimals, so
+        ' devision can tell the decimals' own zeros from the remainder's digits.
+        cd = public_buf_for_devision.PadLeft(Len(numbr2), "0"c) + cd
 
 
-        ' if there is a decimal part then divide it too
-        If Len(cd) > 0 Then
+        ' if the remainder or the decimal part is not zero then divide it too
+        If Replace(cd, "0", "") <> "" Then
             result = result & ","
             result = result & devision(cd, numbr2, True)
         End If

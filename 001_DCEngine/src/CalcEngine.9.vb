@@ -51,8 +51,10 @@ Partial Public Class CalcEngine
                 If c_compare(buf, number2, True) <> 2 Then
                     Exit Do
                 Else
-                    ' Once the quotient has begun, each widening adds a zero digit to it.
-                    If minus_sign <> "" And (look_point > 1 Or before_operation_count > 0) Then minus_sign &= "0"
+                    ' Once the quotient has begun, each widening adds a zero digit to it. With point
+                    ' set, so does each widening of a window past the divisor's length, since the
+                    ' caller pads the remainder in front to that length.
+                    If (minus_sign <> "" Or (point And before_operation_count >= lb_number2)) And (look_point > 1 Or before_operation_count > 0) Then minus_sign &= "0"
                     before_operation_count += 1
                 End If
             Loop
@@ -74,13 +76,13 @@ Partial Public Class CalcEngine
                     before_operation_count = 0
                 End If
             Next
-            ' The shared float caps the quotient length.
-            If Len(minus_sign) = float Then operationFound = True
+            ' The shared float caps the quotient length; a step that adds zeros as well may pass it.
+            If Len(minus_sign) >= float Then operationFound = True
         End While
 
         devision = minus_sign
-        ' With no quotient digit, the whole dividend becomes the remainder.
-        If minus_sign = "" Then gleichungszeichen = number1
+        ' With no quotient digit, the whole dividend, without the "@" padding, becomes the remainder.
+        If minus_sign = "" Then gleichungszeichen = Replace(number1, "@", "")
         public_buf_for_devision = gleichungszeichen
     End Function
 End Class

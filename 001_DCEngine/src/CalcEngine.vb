@@ -127,13 +127,15 @@ Partial Public Class CalcEngine
         B = Eng1.Calculate
         number2 = settings(2)
         fnc = settings(3)
-        ' When both bounds are zero, 0 is returned without evaluating the integrand.
-        If A = 0 And B = 0 Then
+        ' When both bounds are equal, 0 is returned without evaluating the integrand.
+        If A = B Then
             AppIntegral = 0
             Exit Function
         End If
-        ' Narrower intervals get larger multipliers. Widths under 0.1, reversed bounds included,
-        ' use 400; widths of 150 or more keep the passed count.
+        ' Reversed bounds give the negated integral over the bounds in order.
+        If B < A Then Return -AppIntegral(trapezoids, settings(1) & "," & settings(0) & "," & number2 & "," & fnc)
+        ' Narrower intervals get larger multipliers. Widths under 0.1 use 400; widths of 150 or
+        ' more keep the passed count.
         If B - A < 0.1 Then trapezoids = trapezoids * 400
         If B - A >= 0.1 And B - A < 0.5 Then trapezoids = trapezoids * 200
         If B - A >= 0.5 And B - A < 1 Then trapezoids = trapezoids * 150
@@ -146,9 +148,9 @@ Partial Public Class CalcEngine
         h = (B - A) / (3 * trapezoids * (B - A))
 
         Dim str, str1, dStr, dStr1, fnc1 As String
-        ' Plain text Replace substitutes every occurrence of the variable name, including inside
-        ' longer names.
-        fnc1 = Replace(fnc, number2, A.ToString)
+        ' The variable name is substituted only where no letter stands next to it, so the letters
+        ' of a function name such as tan stay.
+        fnc1 = Regex.Replace(fnc, "(?<![a-zA-Z])" & number2 & "(?![a-zA-Z])", A.ToString)
         Eng.PrepareExpression(fnc1)
         str = Eng.Calculate
 
@@ -158,8 +160,10 @@ Partial Public Class CalcEngine
             FinalValue = FinalValue
         End If
 
-        ' A failed upper endpoint jumps past the result assignment, so the function returns 0.
-        fnc1 = Replace(fnc, number2, B.ToString)
+        ' A failed upper endpoint or interior point jumps past the result assignment, so the
+        ' function returns NaN, as AppDerivative does.
+        AppIntegral = Double.NaN
+        fnc1 = Regex.Replace(fnc, "(?<![a-zA-Z])" & number2 & "(?![a-zA-Z])", B.ToString)
         Eng.PrepareExpression(fnc1)
         str = Eng.Calculate
         If str <> "er" Then
@@ -195,7 +199,7 @@ Partial Public Class CalcEngine
             Next iiii
             str = Eng.Calculate
 
-            If str <> Double.NaN Then
+            If str <> "er" Then
                 FinalValue = FinalValue + num * Double.Parse(str)
                 ' Interior points alternate the Simpson weights 4, 2, 4, ...; the endpoints were
                 ' already added above with weight 1.
@@ -218,7 +222,7 @@ FinisIntegral:
     Private Function AppDerivative(ByVal func As String) As Double
         Dim EngMain, Eng1, Eng2 As CalcEngine
         Dim A, str, d, d1 As String
-        Dim derivativeX, derivativeX_n, derivativeX_p, derivativeX_p1 As Double
+        Dim derivativeX, derivativeX_p As String, derivativeX_n, derivativeX_p1 As Double
         Dim ii, v As Integer
         Dim Fa, Fb As Double
         Dim c1 As Integer
@@ -271,27 +275,27 @@ FinisIntegral:
         Dim cpFunc As String
         cpFunc = func
 
-        func = Replace(func, d1, d.ToString)
+        func = Regex.Replace(func, "(?<![a-zA-Z])" & d1 & "(?![a-zA-Z])", d.ToString)
         EngMain.PrepareExpression(func)
         derivativeX = EngMain.Calculate
 
-        If derivativeX <> Double.NaN Then
+        If derivativeX <> "er" And derivativeX <> "serror" Then
             derivativeX_n = Double.Parse(derivativeX)
             ' Substitutes into cpFunc, because func now holds the already substituted text.
-            func = Replace(cpFunc, d1, (d + xi).ToString)
+            func = Regex.Replace(cpFunc, "(?<![a-zA-Z])" & d1 & "(?![a-zA-Z])", (d + xi).ToString)
             EngMain.clearTemp()
             EngMain.PrepareExpression(func)
             derivativeX_p = EngMain.Calculate
 
-            If derivativeX_p <> Double.NaN Then
+            If derivativeX_p <> "er" And derivativeX_p <> "serror" Then
                 derivativeX_p1 = Double.Parse(derivativeX_p)
                 Fb = (derivativeX_p1 - derivativeX_n) / xi
-                func = Replace(cpFunc, d1, (d - xi).ToString)
+                func = Regex.Replace(cpFunc, "(?<![a-zA-Z])" & d1 & "(?![a-zA-Z])", (d - xi).ToString)
                 EngMain.clearTemp()
                 EngMain.PrepareExpression(func)
                 derivativeX_p = EngMain.Calculate
 
-                If derivativeX_p <> Double.NaN Then
+                If derivativeX_p <> "er" And derivativeX_p <> "serror" Then
                     derivativeX_p1 = Double.Parse(derivativeX_p)
                     ' Averaging the forward slope Fb and the backward slope Fa gives the central
                     ' difference (f(d+xi)-f(d-xi))/(2*xi). For x^2 at d=3 the two slopes are 6+xi
@@ -362,33 +366,33 @@ FinisIntegral:
         Dim i As Integer
         Dim Cpt() As Double
         ' While rep is -1 (the first call and every bisection call after it), solverInitGuess is
-        ' reset to the current guess, which sets the stepping size used below.
-        If rep = -1 Then solverInitGuess = guess
-        sign = Replace(part(0), var, (x(0)), , -1)
+        ' reset to the size of the current guess, which sets the stepping size used below.
+        If rep = -1 Then solverInitGuess = Math.Abs(guess)
+        sign = Regex.Replace(part(0), "(?<![a-zA-Z])" & var & "(?![a-zA-Z])", CStr(x(0)))
         cMain.PrepareExpression(sign)
         dest = cMain.Calculate
         cMain.clearTemp()
-        sign = Replace(part(0), var, (x(1)), , -1)
+        sign = Regex.Replace(part(0), "(?<![a-zA-Z])" & var & "(?![a-zA-Z])", CStr(x(1)))
         cMain.PrepareExpression(sign)
         dest1 = cMain.Calculate
         cMain.clearTemp()
-        sign = Replace(part(0), var, (guess), , -1)
+        sign = Regex.Replace(part(0), "(?<![a-zA-Z])" & var & "(?![a-zA-Z])", CStr(guess))
         cMain.PrepareExpression(sign)
         d = cMain.Calculate
-        sign = Replace(part(1), var, (x(0)), , -1)
+        sign = Regex.Replace(part(1), "(?<![a-zA-Z])" & var & "(?![a-zA-Z])", CStr(x(0)))
         cMain.PrepareExpression(sign)
         str = cMain.Calculate
         cMain.clearTemp()
-        sign = Replace(part(1), var, (x(1)), , -1)
+        sign = Regex.Replace(part(1), "(?<![a-zA-Z])" & var & "(?![a-zA-Z])", CStr(x(1)))
         cMain.PrepareExpression(sign)
         d1 = cMain.Calculate
         cMain.clearTemp()
-        sign = Replace(part(1), var, (guess), , -1)
+        sign = Regex.Replace(part(1), "(?<![a-zA-Z])" & var & "(?![a-zA-Z])", CStr(guess))
         cMain.PrepareExpression(sign)
         d2 = cMain.Calculate
 
         ' If any side fails to evaluate, the search ends with "NoAns".
-        If dest <> "er" And str <> "er" And d <> "er" And d2 <> "er" And dest <> "serror" And d <> "serror" And str <> "serror" And d2 <> "serror" And dest1 <> "er" And dest1 <> "er" And dest1 <> "serror" And d1 <> "serror" Then
+        If dest <> "er" And str <> "er" And d <> "er" And d2 <> "er" And dest <> "serror" And d <> "serror" And str <> "serror" And d2 <> "serror" And dest1 <> "er" And d1 <> "er" And dest1 <> "serror" And d1 <> "serror" Then
             c_x(0) = x(0)
             c_x(1) = guess
 
@@ -472,16 +476,17 @@ FinisIntegral:
         ' 0.05 costs about 10,000 points. If x1 exceeds x2 the loop body never runs and "NoAns" is
         ' returned.
         For i = x1 To x2 Step 0.00001
-            sign = Replace(part(0), var, (i), , -1)
+            sign = Regex.Replace(part(0), "(?<![a-zA-Z])" & var & "(?![a-zA-Z])", CStr(i))
             cMain.PrepareExpression(sign)
             dest = cMain.Calculate
-            sign = Replace(part(1), var, (i), , -1)
+            sign = Regex.Replace(part(1), "(?<![a-zA-Z])" & var & "(?![a-zA-Z])", CStr(i))
             cMain.clearTemp()
             cMain.PrepareExpression(sign)
 
             dest1 = cMain.Calculate
 
-            If Math.Round(Double.Parse(dest), 5) = Math.Round(Double.Parse(dest1), 5) Then
+            ' A point where either side is undefined is passed over.
+            If dest <> "er" And dest1 <> "er" AndAlso Math.Round(Double.Parse(dest), 5) = Math.Round(Double.Parse(dest1), 5) Then
                 Return i
             End If
 
