@@ -196,14 +196,14 @@ Partial Public Class CalcEngine
                         End While
                     End If
                     ' The call text is replaced by its computed value, and the result is evaluated
-                    ' by a fresh engine with the same degrees, mem, [Float] and separator. Replace
+                    ' by a fresh engine with the same degrees, mem, float and separator. Replace
                     ' changes every identical copy of the call text, not just the first.
-                    Dim sengine As New CalcEngine(degrees, False, mem, [Float], decimalSeparator)
+                    Dim sengine As New CalcEngine(degrees, False, mem, float, decimalSeparator)
                     Dim tmp3 As String = Replace(OriginalExpression, ("AppIntegral(" & term) + ")", AppIntegral(20, term))
                     ' The helper's output may use the installed UI culture's decimal separator.
                     ' Mapping that to this engine's separator keeps the nested parse from
                     ' splitting one number in two.
-                    tmp3 = Replace(tmp3, My.Computer.Info.InstalledUICulture.NumberFormat.NumberDecimalSeparator, Me.decimalSeparator)
+                    tmp3 = Replace(tmp3, My.Computer.Info.InstalledUICulture.NumberFormat.NumberDecimalSeparator, decimalSeparator)
                     sengine.PrepareExpression(tmp3)
                     Return sengine.Calculate()
                 Case "c018c"
@@ -411,9 +411,9 @@ Partial Public Class CalcEngine
                             tmp2 = Mid(OriginalExpression, (i + Len("AppDerivative(")) + pf_i, 1)
                         End While
                     End If
-                    Dim sengine As New CalcEngine(degrees, False, mem, [Float], decimalSeparator)
+                    Dim sengine As New CalcEngine(degrees, False, mem, float, decimalSeparator)
                     Dim tmp3 As String = Replace(OriginalExpression, ("AppDerivative(" & term) + ")", AppDerivative(term))
-                    tmp3 = Replace(tmp3, My.Computer.Info.InstalledUICulture.NumberFormat.NumberDecimalSeparator, Me.decimalSeparator)
+                    tmp3 = Replace(tmp3, My.Computer.Info.InstalledUICulture.NumberFormat.NumberDecimalSeparator, decimalSeparator)
                     sengine.PrepareExpression(tmp3)
                     Return sengine.Calculate()
                 Case "c035c"
@@ -488,10 +488,10 @@ Partial Public Class CalcEngine
                             tmp2 = Mid(OriginalExpression, (i + Len("min(")) + pf_i, 1)
                         End While
                     End If
-                    Dim ovalue As CalcEngine = New CalcEngine(degrees, False, mem, [Float], decimalSeparator)
+                    Dim ovalue As CalcEngine = New CalcEngine(degrees, False, mem, float, decimalSeparator)
 
                     Dim tmp3 As String = Replace(OriginalExpression, ("min(" & term) & ")", min(term))
-                    tmp3 = Replace(tmp3, My.Computer.Info.InstalledUICulture.NumberFormat.NumberDecimalSeparator, Me.decimalSeparator)
+                    tmp3 = Replace(tmp3, My.Computer.Info.InstalledUICulture.NumberFormat.NumberDecimalSeparator, decimalSeparator)
                     ovalue.PrepareExpression(tmp3)
 
                     Return ovalue.Calculate
@@ -515,10 +515,10 @@ Partial Public Class CalcEngine
                             tmp2 = Mid(OriginalExpression, (i + Len("max(")) + pf_i, 1)
                         End While
                     End If
-                    Dim ovalue As CalcEngine = New CalcEngine(degrees, False, mem, [Float], decimalSeparator)
+                    Dim ovalue As CalcEngine = New CalcEngine(degrees, False, mem, float, decimalSeparator)
 
                     Dim tmp3 As String = Replace(OriginalExpression, ("max(" & term) & ")", max(term))
-                    tmp3 = Replace(tmp3, My.Computer.Info.InstalledUICulture.NumberFormat.NumberDecimalSeparator, Me.decimalSeparator)
+                    tmp3 = Replace(tmp3, My.Computer.Info.InstalledUICulture.NumberFormat.NumberDecimalSeparator, decimalSeparator)
                     ovalue.PrepareExpression(tmp3)
                     Return ovalue.Calculate
                 Case "c040c"
@@ -541,10 +541,10 @@ Partial Public Class CalcEngine
                             tmp2 = Mid(OriginalExpression, (i + Len("average(")) + pf_i, 1)
                         End While
                     End If
-                    Dim ovalue As CalcEngine = New CalcEngine(degrees, False, mem, [Float], decimalSeparator)
+                    Dim ovalue As CalcEngine = New CalcEngine(degrees, False, mem, float, decimalSeparator)
 
                     Dim tmp3 As String = Replace(OriginalExpression, ("average(" & term) & ")", Average(term))
-                    tmp3 = Replace(tmp3, My.Computer.Info.InstalledUICulture.NumberFormat.NumberDecimalSeparator, Me.decimalSeparator)
+                    tmp3 = Replace(tmp3, My.Computer.Info.InstalledUICulture.NumberFormat.NumberDecimalSeparator, decimalSeparator)
                     ovalue.PrepareExpression(tmp3)
                     Return ovalue.Calculate
                 Case "c041c"
@@ -567,9 +567,9 @@ Partial Public Class CalcEngine
                             tmp2 = Mid(OriginalExpression, (i + Len("solve(")) + pf_i, 1)
                         End While
                     End If
-                    Dim ovalue As CalcEngine = New CalcEngine(degrees, False, mem, [Float], decimalSeparator)
+                    Dim ovalue As CalcEngine = New CalcEngine(degrees, False, mem, float, decimalSeparator)
                     Dim tmp3 As String = Replace(OriginalExpression, ("solve(" & term) & ")", solve(term))
-                    tmp3 = Replace(tmp3, My.Computer.Info.InstalledUICulture.NumberFormat.NumberDecimalSeparator, Me.decimalSeparator)
+                    tmp3 = Replace(tmp3, My.Computer.Info.InstalledUICulture.NumberFormat.NumberDecimalSeparator, decimalSeparator)
                     ' This matches only when the whole expression was the solve call and solve
                     ' returned "NoAns". The marker is passed through as is instead of being
                     ' parsed.

@@ -97,12 +97,12 @@ Partial Public Class CalcEngine
     ''' Splits an expression at its lowest-valued "c002c" operators into rows of the form
     ''' (piece, operator before the piece).
     ''' </summary>
-    Private Shared Function getDevisions(ByRef expression As Object) As String(,)
+    Private Shared Function getDevisions(ByRef expression As String) As String(,)
         Dim minOperator As Double
         Dim minOperatorNOP As Double
         Dim unorderedDevsions As Integer
-        Dim operatorcalc As New CalcEngine(degrees, False, mem, CalcEngine.[float], decimalSeparator)
-        Dim operatorcalcNOP As New CalcEngine(degrees, False, mem, CalcEngine.[float], decimalSeparator)
+        Dim operatorcalc As New CalcEngine(degrees, False, mem, float, decimalSeparator)
+        Dim operatorcalcNOP As New CalcEngine(degrees, False, mem, float, decimalSeparator)
         Dim breaked As Boolean
         Dim devidedExpression(1000, 1) As String
         Dim count As Integer = 0
@@ -111,7 +111,7 @@ Partial Public Class CalcEngine
         Dim lowerindexdevs As Integer = 1
         Dim upperindex As Integer
         Dim supp As Integer
-        operatorcalc.PrepareExpression(CType(expression, String))
+        operatorcalc.PrepareExpression(expression)
         minOperatorNOP = 0
         minOperator = 0
         For i As Integer = 0 To operatorcalc.getNumberOfOperators - 1
@@ -125,7 +125,7 @@ Partial Public Class CalcEngine
         ' expression goes back unsplit in row 0. A value of 0 in either minimum means nothing
         ' was found yet.
         If (minOperatorNOP < minOperator) And (minOperatorNOP <> 0) Then
-            devidedExpression(0, 0) = CType(expression, String)
+            devidedExpression(0, 0) = expression
             Return devidedExpression
         End If
         unorderedDevsions = 0
@@ -138,12 +138,12 @@ Partial Public Class CalcEngine
             End If
         Next
         Do While breaked = False
-            supp = InStr(lowerindex, CType(expression, String), "/")
+            supp = InStr(lowerindex, expression, "/")
             ' Each "/" found in the text is paired, in order, with the next collected operator
             ' entry through count. The expression only splits at a "/" whose entry has the
             ' smallest value found above. All other "/" stay inside their piece.
             If ((supp > 0) And (CDbl(unorderedDevs(count, 1)) = minOperator)) Then
-                devidedExpression(upperindex, 0) = Mid(CType(expression, String), lowerindexdevs, supp - lowerindexdevs)
+                devidedExpression(upperindex, 0) = Mid(expression, lowerindexdevs, supp - lowerindexdevs)
                 lowerindexdevs = supp + 1
                 ' The "/" is stored in column 1 of the row that follows it, so each row
                 ' carries the operator that precedes it.
@@ -153,7 +153,7 @@ Partial Public Class CalcEngine
             If supp = 0 Then
                 ' The text after the last split point becomes the final row. When no "/" is
                 ' present, this is the whole expression.
-                devidedExpression(upperindex, 0) = Right(CType(expression, String), Len(CType(expression, String)) - lowerindexdevs + 1)
+                devidedExpression(upperindex, 0) = Right(expression, Len(expression) - lowerindexdevs + 1)
                 upperindex = upperindex + 1
                 breaked = True
             End If
@@ -369,7 +369,7 @@ Partial Public Class CalcEngine
         Dim minOperator As Double
         Dim minOperatorNOP As Double
         Dim unorderedProducts As Integer
-        Dim operatorcalc As New CalcEngine(degrees, False, mem, CalcEngine.[float], decimalSeparator)
+        Dim operatorcalc As New CalcEngine(degrees, False, mem, float, decimalSeparator)
         Dim breaked As Boolean
         Dim devidedTermString(1000) As FractionTerm
         Dim count As Integer = 0

@@ -1,4 +1,4 @@
-Imports System.Math, DCMemory.MemEng
+Imports System.Math, DCMemory
 
 Partial Public Class CalcEngine
 

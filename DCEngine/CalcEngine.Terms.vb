@@ -174,7 +174,7 @@ Partial Public Class CalcEngine
     End Function
     Private Function RemoveUnnecParentases(ByVal expr As String) As String
         ' Remove parentases like ((2*3)+5)
-        Dim engineClone As New CalcEngine(degrees, CBool(False), mem, float, decimalSeparator)
+        Dim engineClone As New CalcEngine(degrees, False, mem, float, decimalSeparator)
         engineClone.PrepareExpression(expr)
         Dim lowestop As Double = CDbl(engineClone.GetOperators(0, 1))
 
@@ -203,7 +203,7 @@ Partial Public Class CalcEngine
         Dim done As Boolean
         Dim nextplus As Integer
         Dim nextminus As Integer
-        Dim tempexpr As New CalcEngine(degrees, CBool(False), mem, float, decimalSeparator)
+        Dim tempexpr As New CalcEngine(degrees, False, mem, float, decimalSeparator)
         Dim lowestop As Double
         Dim j As Integer
         Dim count As Integer

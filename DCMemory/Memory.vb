@@ -58,7 +58,7 @@ Public Class Memory
             If memory(i, 1) = name Then Return memory(i, 0)
         Next
         ' A missing name gives "0".
-        Return CStr(0)
+        Return "0"
     End Function
 
     Public Function isValidName(ByVal name As String) As Boolean
