@@ -161,7 +161,6 @@ Partial Public Class CalcEngine
         number1 = number1.PadRight(Len(number2), "0"c)
         number2 = number2.PadRight(Len(number1), "0"c)
 
-        Dim comma As Integer
         For n = 0 To Len(number1) - 1
             If n = 0 Then
                 sta(n) = Left(number1, 1)
@@ -170,9 +169,6 @@ Partial Public Class CalcEngine
             Else
                 temp = Len(number1) - n - 1
                 sta(n) = Mid(number1, Len(number1) - temp, 1)
-            End If
-            If sta(n) = "," Then
-                comma = n
             End If
         Next
         For m = 0 To Len(number2) - 1

@@ -102,7 +102,6 @@ Partial Public Class CalcEngine
         Dim minOperatorNOP As Double
         Dim unorderedDevsions As Integer
         Dim operatorcalc As New CalcEngine(degrees, False, mem, float, decimalSeparator)
-        Dim operatorcalcNOP As New CalcEngine(degrees, False, mem, float, decimalSeparator)
         Dim breaked As Boolean
         Dim devidedExpression(1000, 1) As String
         Dim count As Integer = 0

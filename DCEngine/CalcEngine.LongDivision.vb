@@ -10,7 +10,7 @@ Partial Public Class CalcEngine
         Dim buf, gleichungszeichen As String
         Dim minus_sign As String
         Dim digits_to_add, before_operation_count, i, pad_count As Integer
-        Dim look_point, lb_number1 As Short
+        Dim look_point As Short
         Dim lb_number2 As Integer
         Dim operationFound As Boolean = False
         Dim tmp As Object
@@ -20,7 +20,6 @@ Partial Public Class CalcEngine
         minus_sign = ""
         gleichungszeichen = ""
         look_point = 1
-        lb_number1 = Len(number1)
         lb_number2 = Len(number2)
         While operationFound = False
             If point = True Then

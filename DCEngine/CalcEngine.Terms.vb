@@ -67,14 +67,10 @@ Partial Public Class CalcEngine
         Dim f As Integer
         Dim ff As Integer
         Dim fraction As String
-        Dim NonFactoredPart As String
         Dim OutputString As String
-        Dim PartOfTotal As String
         fraction = ""
-        NonFactoredPart = ""
         Dim term As New FractionTerm
         Dim term2 As New FractionTerm
-        PartOfTotal = expression
         Dim increment As Integer = 0
         Dim ReturnString(1) As String
         Dim prod(,) As String
@@ -306,7 +302,6 @@ Partial Public Class CalcEngine
         Dim Terms(1000, 4) As String
         Dim NumberOfTerms As Integer = 0
         Dim DistributedTimesPositions(100) As Integer
-        Dim term As New CalcEngine(degrees, False, mem, float, decimalSeparator)
         Dim term2 As New CalcEngine(degrees, False, mem, float, decimalSeparator)
         Dim found2 As Boolean 'sharedVariableIsPresent
         Dim NumberOfDistributedTimesSigns As Integer

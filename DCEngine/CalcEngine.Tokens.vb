@@ -186,7 +186,7 @@ Partial Public Class CalcEngine
         Dim temp_answer As String
         Dim temp_sum As String
 
-        Dim l1, l2, mnp, i As Integer
+        Dim l2, mnp, i As Integer
         ' Each input must stay under about 10000 characters to fit these arrays.
         Dim temp1(10000) As String
         Dim temp2(10000) As String
@@ -287,9 +287,7 @@ Partial Public Class CalcEngine
 
         temp_answer = Replace(temp_answer, ",0" + vbCrLf, "")
         temp_answer = Replace(temp_answer, vbCrLf, "")
-        Dim r As String
-        r = temp_answer
-        Return r
+        Return temp_answer
     End Function
 
 End Class

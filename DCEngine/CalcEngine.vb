@@ -60,10 +60,8 @@ Partial Public Class CalcEngine
 
     Private Function AppIntegral(ByVal trapezoids As Integer, ByVal func As String) As Double
 
-        Dim x, i, h As Double
-        Dim Fa, Fb As Double
+        Dim h As Double
         Dim Eng, Eng1 As CalcEngine
-        Dim ii, v As Integer
 
         Dim A, B As Double
         Dim fnc As String
@@ -74,17 +72,12 @@ Partial Public Class CalcEngine
         Dim FinalValue As Double
         FinalValue = 0.0
 
-        Dim c2, c3 As Integer
-
-        c2 = 1
-        c3 = 1
         Dim number2 As String
         Dim num As Double
 
         Eng = New CalcEngine(degrees, False, mem, float, decimalSeparator)
         Eng1 = New CalcEngine(degrees, False, mem, float, decimalSeparator)
 
-        Dim d, d1, d2 As Double
         num = 4
 
         Dim settings As New ArrayList
@@ -147,7 +140,7 @@ Partial Public Class CalcEngine
         ' needs. With trapezoids 1 and width 2 the count becomes 100, xi 0.01 and h 1/300.
         h = (B - A) / (3 * trapezoids * (B - A))
 
-        Dim str, str1, dStr, dStr1, fnc1 As String
+        Dim str, fnc1 As String
         ' The variable name is substituted only where no letter stands next to it, so the letters
         ' of a function name such as tan stay.
         fnc1 = Regex.Replace(fnc, "(?<![a-zA-Z])" & number2 & "(?![a-zA-Z])", A.ToString)
@@ -156,8 +149,6 @@ Partial Public Class CalcEngine
 
         If str <> "er" Then
             FinalValue = FinalValue + Double.Parse(str)
-        Else
-            FinalValue = FinalValue
         End If
 
         ' A failed upper endpoint or interior point jumps past the result assignment, so the
@@ -220,16 +211,12 @@ FinisIntegral:
     End Function
 
     Private Function AppDerivative(ByVal func As String) As Double
-        Dim EngMain, Eng1, Eng2 As CalcEngine
-        Dim A, str, d, d1 As String
+        Dim EngMain As CalcEngine
+        Dim str, d, d1 As String
         Dim derivativeX, derivativeX_p As String, derivativeX_n, derivativeX_p1 As Double
-        Dim ii, v As Integer
         Dim Fa, Fb As Double
-        Dim c1 As Integer
-        Dim c2 As Integer
         Dim xi As Double = 0.0001
 
-        c1 = 1
         EngMain = New CalcEngine(degrees, False, mem, float, decimalSeparator)
         Dim settings As New ArrayList
         Dim count As Integer = 1
@@ -312,7 +299,7 @@ FinisIntegral:
     Private Function solve(ByVal func As String)
         Dim eq(1) As String
         Dim x_2 As Double
-        Dim gu(1), ans As Double
+        Dim gu(1) As Double
         Dim number As String
         Dim settings As New ArrayList
         Dim count As Integer = 1
@@ -360,8 +347,6 @@ FinisIntegral:
         Const N As Integer = 4
         Dim cMain As New CalcEngine(degrees, False, mem, float, decimalSeparator)
         Dim sign, str, dest, dest1, d, d1, d2 As String
-        Dim c2 As Double = (x(0) + x(1)) / 2
-        Dim calculations As Integer = 0
         Dim c2_x, c_x(1) As Double
         Dim i As Integer
         Dim Cpt() As Double
@@ -503,7 +488,6 @@ FinisIntegral:
     Private Shared Function doProducts(ByVal expression As String) As String(,)
         Dim foundFinished As Boolean
         Dim index, xxx, position As Integer
-        Dim expression1 As String = ""
         Dim oldIndex2 As Integer
         Dim expression2 As New CalcEngine(degrees, False, mem, float, decimalSeparator)
 
@@ -514,7 +498,6 @@ FinisIntegral:
         Dim doneWithCorrect As Integer
         Dim y2 As Integer
         Dim yyy As Integer
-        Dim returnProduct As String
         Dim coreferLines As Double
         Dim ik, surfaceIndex, lastClose, closeIndex As Integer
 
