@@ -183,30 +183,30 @@ Partial Public Class CalcEngine
         Next
 
         If sta(0) = "-" And stb(0) <> "-" Then
-            result = 2
+            result = Sm
         ElseIf sta(0) <> "-" And stb(0) = "-" Then
-            result = 1
+            result = Gr
         ElseIf sta(0) <> "-" And stb(0) <> "-" Then
             If InStr(start, number1, ",") > InStr(start, number2, ",") Then
                 'number 1 is longer decimal part
-                result = 1
+                result = Gr
             ElseIf InStr(start, number1, ",") < InStr(start, number2, ",") Then
                 'number 2 is longer decimal part
-                result = 2
+                result = Sm
             ElseIf InStr(start, number1, ",") = InStr(start, number2, ",") Then
                 'compare each digit
                 For idx = 0 To Len(number1) - 1
                     ' With the commas at the same index, single-character strings compare in digit
                     ' order.
                     If sta(idx) > stb(idx) Then
-                        result = 1
+                        result = Gr
                         Exit For
                     ElseIf sta(idx) < stb(idx) Then
-                        result = 2
+                        result = Sm
                         Exit For
 
                     ElseIf sta(idx) = stb(idx) Then
-                        result = 3
+                        result = Eq
                     End If
                 Next
             End If
@@ -215,21 +215,21 @@ Partial Public Class CalcEngine
             ' smaller value. The digit loop starts at 1 to skip the "-".
             If InStr(start, number1, ",") > InStr(start, number2, ",") Then
                 'number 1 is longer decimal part
-                result = 2
+                result = Sm
             ElseIf InStr(start, number1, ",") < InStr(start, number2, ",") Then
                 'number 2 is longer decimal part
-                result = 1
+                result = Gr
             ElseIf InStr(start, number1, ",") = InStr(start, number2, ",") Then
                 'compare each digit
                 For idx = 1 To Len(number1) - 1
                     If sta(idx) > stb(idx) Then
-                        result = 2
+                        result = Sm
                         Exit For
                     ElseIf sta(idx) < stb(idx) Then
-                        result = 1
+                        result = Gr
                         Exit For
                     ElseIf sta(idx) = stb(idx) Then
-                        result = 3
+                        result = Eq
                     End If
                 Next
             End If
@@ -433,7 +433,7 @@ Partial Public Class CalcEngine
             nr2 = numbr1
         End If
         ' When the whole part is smaller than the divisor, the quotient starts with "0".
-        If c_compare(nr2, numbr2, False) = 2 Then result = "0"
+        If c_compare(nr2, numbr2, False) = Sm Then result = "0"
         result = result & devision(nr2, numbr2, False)
         ' The remainder, padded in front to the divisor's length, goes before the decimals, so
         ' devision can tell the decimals' own zeros from the remainder's digits.

@@ -45,9 +45,9 @@ Partial Public Class CalcEngine
                 End If
                 If look_point + before_operation_count > Len(number1) Then Exit While
                 If look_point + before_operation_count = Len(number1) Then operationFound = True
-                ' A result of 2 is treated as window smaller than divisor, so the window widens by
+                ' A result of Sm is treated as window smaller than divisor, so the window widens by
                 ' one digit.
-                If c_compare(buf, number2, True) <> 2 Then
+                If c_compare(buf, number2, True) <> Sm Then
                     Exit Do
                 Else
                     ' Once the quotient has begun, each widening adds a zero digit to it. With point
@@ -61,10 +61,10 @@ Partial Public Class CalcEngine
             ' below the divisor. Setting i to 10 ends the search.
             For i = 1 To 9
                 tmp = multipl(number2, CStr(i), False)
-                If c_compare(buf, CStr(tmp), True) = 1 Or c_compare(buf, CStr(tmp), True) = 3 Then
+                If c_compare(buf, CStr(tmp), True) = Gr Or c_compare(buf, CStr(tmp), True) = Eq Then
                     gleichungszeichen = c_minus(buf, CStr(tmp), False)
-                    If (c_compare(buf, gleichungszeichen, True) = 1 Or c_compare(buf, gleichungszeichen, True) = 3) And c_compare(number2, gleichungszeichen, True) = 1 And _
-                        (c_compare(gleichungszeichen, 0, True) = 1 Or c_compare(gleichungszeichen, 0, True) = 3) Then
+                    If (c_compare(buf, gleichungszeichen, True) = Gr Or c_compare(buf, gleichungszeichen, True) = Eq) And c_compare(number2, gleichungszeichen, True) = Gr And _
+                        (c_compare(gleichungszeichen, 0, True) = Gr Or c_compare(gleichungszeichen, 0, True) = Eq) Then
                         minus_sign &= CStr(i)
                         look_point += digits_to_add
                         i = 10

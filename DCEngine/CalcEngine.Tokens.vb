@@ -2,7 +2,7 @@ Option Strict Off
 Option Explicit On
 Partial Public Class CalcEngine
 
-    Private Const pi As Double = 3.141592653589793
+    Private Const pi As Double = Math.PI
 
     ''' <summary>
     ''' Splits TFU into operands in nm and five-character operator tokens "cNNNc" in Operators.
@@ -76,10 +76,10 @@ Partial Public Class CalcEngine
         For i = 0 To j
             ' Under Option Strict Off the Double is stored in the String array as its text form.
             If nm(i) = "pi" Then nm(i) = pi
-            If nm(i) = "e" Then nm(i) = 2.718281828459045
+            If nm(i) = "e" Then nm(i) = Math.E
 
             If nm(i) = "-pi" Then nm(i) = -pi
-            If nm(i) = "-e" Then nm(i) = -2.718281828459045
+            If nm(i) = "-e" Then nm(i) = -Math.E
 
         Next i
 
