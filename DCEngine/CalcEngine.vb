@@ -65,14 +65,14 @@ Partial Public Class CalcEngine
 
         Dim A, B As Double
         Dim fnc As String
-        Dim iii As Integer
-        Dim buf() As Int16
-        ReDim buf(100)
-        Dim hhhhhhhhh As Integer = 0
+        Dim slot As Integer
+        Dim variableSlots() As Int16
+        ReDim variableSlots(100)
+        Dim variableSlotCount As Integer = 0
         Dim FinalValue As Double
         FinalValue = 0.0
 
-        Dim number2 As String
+        Dim variable As String
         Dim num As Double
 
         Eng = New CalcEngine(degrees, False, mem, float, decimalSeparator)
@@ -118,7 +118,7 @@ Partial Public Class CalcEngine
         Eng1.clearTemp()
         Eng1.PrepareExpression(settings(1))
         B = Eng1.Calculate
-        number2 = settings(2)
+        variable = settings(2)
         fnc = settings(3)
         ' When both bounds are equal, 0 is returned without evaluating the integrand.
         If A = B Then
@@ -126,7 +126,7 @@ Partial Public Class CalcEngine
             Exit Function
         End If
         ' Reversed bounds give the negated integral over the bounds in order.
-        If B < A Then Return -AppIntegral(trapezoids, settings(1) & "," & settings(0) & "," & number2 & "," & fnc)
+        If B < A Then Return -AppIntegral(trapezoids, settings(1) & "," & settings(0) & "," & variable & "," & fnc)
         ' Narrower intervals get larger multipliers. Widths under 0.1 use 400; widths of 150 or
         ' more keep the passed count.
         If B - A < 0.1 Then trapezoids = trapezoids * 400
@@ -143,7 +143,7 @@ Partial Public Class CalcEngine
         Dim str, fnc1 As String
         ' The variable name is substituted only where no letter stands next to it, so the letters
         ' of a function name such as tan stay.
-        fnc1 = Regex.Replace(fnc, "(?<![a-zA-Z])" & number2 & "(?![a-zA-Z])", A.ToString)
+        fnc1 = Regex.Replace(fnc, "(?<![a-zA-Z])" & variable & "(?![a-zA-Z])", A.ToString)
         Eng.PrepareExpression(fnc1)
         str = Eng.Calculate
 
@@ -154,7 +154,7 @@ Partial Public Class CalcEngine
         ' A failed upper endpoint or interior point jumps past the result assignment, so the
         ' function returns NaN, as AppDerivative does.
         AppIntegral = Double.NaN
-        fnc1 = Regex.Replace(fnc, "(?<![a-zA-Z])" & number2 & "(?![a-zA-Z])", B.ToString)
+        fnc1 = Regex.Replace(fnc, "(?<![a-zA-Z])" & variable & "(?![a-zA-Z])", B.ToString)
         Eng.PrepareExpression(fnc1)
         str = Eng.Calculate
         If str <> "er" Then
@@ -171,13 +171,13 @@ Partial Public Class CalcEngine
         ' every point starts from the same operand slots.
         Eng.CopyData()
 
-        Dim iiii As Integer
+        Dim i As Integer
         ' Records every operand slot holding the variable, at most 101 of them, so each step
         ' rewrites only those slots instead of reparsing.
-        For iii = 0 To Eng.getNumberOfOperators
-            If Eng.getNm(iii) = number2 Then
-                buf(hhhhhhhhh) = iii
-                hhhhhhhhh = hhhhhhhhh + 1
+        For slot = 0 To Eng.getNumberOfOperators
+            If Eng.getNm(slot) = variable Then
+                variableSlots(variableSlotCount) = slot
+                variableSlotCount = variableSlotCount + 1
             End If
         Next
 
@@ -185,9 +185,9 @@ Partial Public Class CalcEngine
         While A + xi < B - xi / 2
 
             A = A + xi
-            For iiii = 0 To hhhhhhhhh - 1
-                Eng.changeNm(buf(iiii), A)
-            Next iiii
+            For i = 0 To variableSlotCount - 1
+                Eng.changeNm(variableSlots(i), A)
+            Next i
             str = Eng.Calculate
 
             If str <> "er" Then
