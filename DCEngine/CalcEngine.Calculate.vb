@@ -37,14 +37,14 @@ Partial Public Class CalcEngine
 
                     nm(node) = CDbl(nm(node)) / CDbl(nm(node + 1))
                     If graphing Then
-                        ' While graphing, d carries the previous sample's divisor from one call to
-                        ' the next. A sign change between samples (d = -0.1 then 0.1), or a zero
+                        ' While graphing, previousDivisor carries the last divisor from one call to
+                        ' the next. A sign change between samples (-0.1 then 0.1), or a zero
                         ' divisor, means the curve jumped across a pole, so the point is flagged
                         ' as an asymptote instead of being joined.
-                        If (((d < 0) And (CDbl(nm(node + 1)) > 0))) Or ((d > 0) And (CDbl(nm(node + 1)) < 0)) Or (CDbl(nm(node + 1)) = 0) Then
+                        If (((previousDivisor < 0) And (CDbl(nm(node + 1)) > 0))) Or ((previousDivisor > 0) And (CDbl(nm(node + 1)) < 0)) Or (CDbl(nm(node + 1)) = 0) Then
                             assymptote = True
                         End If
-                        d = CDbl(nm(node + 1))
+                        previousDivisor = CDbl(nm(node + 1))
                     End If
                 Case "c003c"
                     If Not ((isDecimalNumber(nm(node))) And (isDecimalNumber(nm(node + 1)))) Then
@@ -136,18 +136,18 @@ Partial Public Class CalcEngine
                     If graphing Then
                         Dim pp As Integer
                         For pp = (-pWidth / cx) / 2 To ((pWidth / cx) / 2)
-                            ' e holds the previous sample's angle. For each odd number 1 + 2pp in
+                            ' previousAngle is the last angle. For each odd number 1 + 2pp in
                             ' the visible range, the flag is set when the absolute angle in radians
                             ' over π/2 of the previous and current samples lie on opposite sides of
                             ' it, or the current one equals it. These are the points where tan has
                             ' a pole.
-                            If ((((Math.Abs(e / (Math.PI / 2))) < (1 + 2 * pp)) And ((Math.Abs(CDbl(nm(node + 1)) * oper / (Math.PI / 2))) > (1 + 2 * pp)))) Or ((Math.Abs(e / (Math.PI / 2)) > 1 + 2 * pp) And ((Math.Abs(CDbl(nm(node + 1)) * oper / (Math.PI / 2))) < (1 + 2 * pp))) Or ((Math.Abs(CDbl(nm(node + 1)) * oper / (Math.PI / 2))) = 1 + 2 * pp) Then
+                            If ((((Math.Abs(previousAngle / (Math.PI / 2))) < (1 + 2 * pp)) And ((Math.Abs(CDbl(nm(node + 1)) * oper / (Math.PI / 2))) > (1 + 2 * pp)))) Or ((Math.Abs(previousAngle / (Math.PI / 2)) > 1 + 2 * pp) And ((Math.Abs(CDbl(nm(node + 1)) * oper / (Math.PI / 2))) < (1 + 2 * pp))) Or ((Math.Abs(CDbl(nm(node + 1)) * oper / (Math.PI / 2))) = 1 + 2 * pp) Then
                                 assymptote = True
                             End If
                         Next pp
                         ' Stored already multiplied by oper, so the next sample compares against
                         ' the angle actually passed to Math.Tan.
-                        e = (CDbl(nm(node + 1)) * oper)
+                        previousAngle = (CDbl(nm(node + 1)) * oper)
                     End If
                     On Error GoTo er
                 Case "c016c"

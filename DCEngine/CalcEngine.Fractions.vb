@@ -17,7 +17,7 @@ Partial Public Class CalcEngine
 #End Region
 
 #Region "private Fields"
-    Private d As Double
+    Private previousDivisor As Double
 #End Region
 
 #End Region

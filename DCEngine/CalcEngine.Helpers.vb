@@ -3,7 +3,7 @@ Imports DCMemory
 Imports System.Collections
 Imports System
 Partial Public Class CalcEngine
-    Dim e As Double
+    Dim previousAngle As Double
     Dim b As Double
     Dim f As Double
     Dim c As Double
