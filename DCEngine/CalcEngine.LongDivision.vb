@@ -7,8 +7,8 @@ Partial Public Class CalcEngine
     ''' / "2" gives "3" with remainder "1".
     ''' </summary>
     Public Function devision(ByVal number1 As String, ByVal number2 As String, ByRef point As Boolean)
-        Dim buf, gleichungszeichen As String
-        Dim minus_sign As String
+        Dim buf, remainder As String
+        Dim quotient As String
         Dim digits_to_add, before_operation_count, i, pad_count As Integer
         Dim look_point As Short
         Dim lb_number2 As Integer
@@ -17,8 +17,8 @@ Partial Public Class CalcEngine
 
         buf = ""
         before_operation_count = 0
-        minus_sign = ""
-        gleichungszeichen = ""
+        quotient = ""
+        remainder = ""
         look_point = 1
         lb_number2 = Len(number2)
         While operationFound = False
@@ -32,11 +32,11 @@ Partial Public Class CalcEngine
             Do
                 ' The first window takes as many digits as the divisor has. After that, one digit
                 ' is brought down per step.
-                If gleichungszeichen <> "" Or point = True Then
-                    buf = gleichungszeichen & Mid(number1, look_point, 1 + before_operation_count)
+                If remainder <> "" Or point = True Then
+                    buf = remainder & Mid(number1, look_point, 1 + before_operation_count)
                     digits_to_add = 1
-                ElseIf gleichungszeichen = "" Then
-                    buf = gleichungszeichen & Mid(number1, look_point, lb_number2 + before_operation_count)
+                ElseIf remainder = "" Then
+                    buf = remainder & Mid(number1, look_point, lb_number2 + before_operation_count)
                     digits_to_add = lb_number2
                 End If
                 If point = True Then
@@ -53,7 +53,7 @@ Partial Public Class CalcEngine
                     ' Once the quotient has begun, each widening adds a zero digit to it. With point
                     ' set, so does each widening of a window past the divisor's length, since the
                     ' caller pads the remainder in front to that length.
-                    If (minus_sign <> "" Or (point And before_operation_count >= lb_number2)) And (look_point > 1 Or before_operation_count > 0) Then minus_sign &= "0"
+                    If (quotient <> "" Or (point And before_operation_count >= lb_number2)) And (look_point > 1 Or before_operation_count > 0) Then quotient &= "0"
                     before_operation_count += 1
                 End If
             Loop
@@ -62,10 +62,10 @@ Partial Public Class CalcEngine
             For i = 1 To 9
                 tmp = multipl(number2, CStr(i), False)
                 If c_compare(buf, CStr(tmp), True) = Gr Or c_compare(buf, CStr(tmp), True) = Eq Then
-                    gleichungszeichen = c_minus(buf, CStr(tmp), False)
-                    If (c_compare(buf, gleichungszeichen, True) = Gr Or c_compare(buf, gleichungszeichen, True) = Eq) And c_compare(number2, gleichungszeichen, True) = Gr And _
-                        (c_compare(gleichungszeichen, 0, True) = Gr Or c_compare(gleichungszeichen, 0, True) = Eq) Then
-                        minus_sign &= CStr(i)
+                    remainder = c_minus(buf, CStr(tmp), False)
+                    If (c_compare(buf, remainder, True) = Gr Or c_compare(buf, remainder, True) = Eq) And c_compare(number2, remainder, True) = Gr And _
+                        (c_compare(remainder, 0, True) = Gr Or c_compare(remainder, 0, True) = Eq) Then
+                        quotient &= CStr(i)
                         look_point += digits_to_add
                         i = 10
                     End If
@@ -76,12 +76,12 @@ Partial Public Class CalcEngine
                 End If
             Next
             ' The shared float caps the quotient length; a step that adds zeros as well may pass it.
-            If Len(minus_sign) >= float Then operationFound = True
+            If Len(quotient) >= float Then operationFound = True
         End While
 
-        devision = minus_sign
+        devision = quotient
         ' With no quotient digit, the whole dividend, without the "@" padding, becomes the remainder.
-        If minus_sign = "" Then gleichungszeichen = Replace(number1, "@", "")
-        public_buf_for_devision = gleichungszeichen
+        If quotient = "" Then remainder = Replace(number1, "@", "")
+        public_buf_for_devision = remainder
     End Function
 End Class
