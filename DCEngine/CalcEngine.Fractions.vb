@@ -260,15 +260,15 @@ Partial Public Class CalcEngine
         Dim MultiplicatorDenumeratorProdukts(1000, 1) As Object
         Dim MultiplicantNumeratorProdukts(1000, 1) As Object
         Dim MultiplicantDenumeratorProdukts(1000, 1) As Object
-        Dim newFollowingMulitiplicantNumerator As String
-        Dim followingOuterSign As String
+        Dim expandedNumerator As String
+        Dim expandedDenominator As String
         Dim i As Integer
         Dim j As Integer
-        Dim finished, secondTermIsInteger As Boolean
-        Dim secondtermisempty As Boolean
-        secondTermIsInteger = False
-        newFollowingMulitiplicantNumerator = ""
-        followingOuterSign = ""
+        Dim finished, denominatorDone As Boolean
+        Dim numeratorDone As Boolean
+        denominatorDone = False
+        expandedNumerator = ""
+        expandedDenominator = ""
         MultiplicatorNumeratorProdukts = term1.getNumeratorSums
         MultiplicantNumeratorProdukts = term2.getNumeratorSums
         MultiplicatorDenumeratorProdukts = term1.getDenumeratorSums
@@ -277,19 +277,19 @@ Partial Public Class CalcEngine
         Dim termString As String
         ' An empty second term sets both flags, so neither expansion loop runs.
         If term2.getTerm = "" Then
-            secondtermisempty = True
-            secondTermIsInteger = True
+            numeratorDone = True
+            denominatorDone = True
         End If
         If term2.getTerm <> "" Then
-            newFollowingMulitiplicantNumerator = ""
-            followingOuterSign = ""
+            expandedNumerator = ""
+            expandedDenominator = ""
         End If
         '*******************************************
         'Products
         '******************************************
         i = 0
 
-        While secondtermisempty = False
+        While numeratorDone = False
 
             j = 0 'next term
             finished = False
@@ -307,24 +307,24 @@ Partial Public Class CalcEngine
                     If MultiplicantNumeratorProdukts(j, 0) <> "" Then
                         ' Each pairwise product passes through MLT, so equal factors combine,
                         ' as in "x*x^2" giving "x^3".
-                        newFollowingMulitiplicantNumerator = newFollowingMulitiplicantNumerator + termString + MLT(MultiplicatorNumeratorProdukts(i, 0) & "*" & MultiplicantNumeratorProdukts(j, 0))
+                        expandedNumerator = expandedNumerator + termString + MLT(MultiplicatorNumeratorProdukts(i, 0) & "*" & MultiplicantNumeratorProdukts(j, 0))
                     Else
                         finished = True
                     End If
                     j = j + 1
                 Loop
             Else
-                secondtermisempty = True
+                numeratorDone = True
             End If
             i = i + 1
         End While
         'New Denumerator
-        secondtermisempty = False
+        numeratorDone = False
         'Products
         '******************************************
         i = 0
         '******************************************
-        While secondTermIsInteger = False
+        While denominatorDone = False
             j = 0
             finished = False
             If (MultiplicatorDenumeratorProdukts(i, 0) <> "") Then
@@ -337,22 +337,22 @@ Partial Public Class CalcEngine
                     If (MultiplicantDenumeratorProdukts(j, 0) <> "") Then
                         ' This accumulates the expanded denominator, built with the same sign
                         ' rule as the numerator.
-                        followingOuterSign = followingOuterSign + termString + MLT(MultiplicatorDenumeratorProdukts(i, 0) & "*" & MultiplicantDenumeratorProdukts(j, 0))
+                        expandedDenominator = expandedDenominator + termString + MLT(MultiplicatorDenumeratorProdukts(i, 0) & "*" & MultiplicantDenumeratorProdukts(j, 0))
                     Else
                         finished = True
                     End If
                     j = j + 1
                 Loop
             Else
-                secondTermIsInteger = True
+                denominatorDone = True
             End If
             i = i + 1
         End While
 
         ' Both expansions are simplified with CLT, split into sums again, and stored in term1,
         ' which is returned.
-        term1.setNumeratorSums(DoSums(CLT(newFollowingMulitiplicantNumerator)))
-        term1.setDenumeratorSums(DoSums(CLT(followingOuterSign)))
+        term1.setNumeratorSums(DoSums(CLT(expandedNumerator)))
+        term1.setDenumeratorSums(DoSums(CLT(expandedDenominator)))
         Return term1
     End Function
 
