@@ -494,17 +494,17 @@ FinisIntegral:
         Dim theSmallestOne As Double
         Dim expArr(1000, 2) As String
 
-        Dim sanityChecks As Integer = 0
-        Dim doneWithCorrect As Integer
+        Dim partIndex As Integer = 0
+        Dim searchStart As Integer
         Dim y2 As Integer
         Dim yyy As Integer
-        Dim coreferLines As Double
+        Dim lowestop As Double
         Dim ik, surfaceIndex, lastClose, closeIndex As Integer
 
         Dim ExpressionParts(100, 2) As String
 
         surfaceIndex = 1
-        doneWithCorrect = 1
+        searchStart = 1
         oldIndex2 = 1
         expression2.PrepareExpression(expression)
 
@@ -515,15 +515,15 @@ FinisIntegral:
             End If
         Next
 
-        coreferLines = expression2.GetOperators(0, 1)
+        lowestop = expression2.GetOperators(0, 1)
         For y2 = 0 To expression2.getNumberOfOperators() - 1
-            If expression2.GetOperators(y2, 2) <> "" And expression2.GetOperators(y2, 1) < coreferLines Then coreferLines = expression2.GetOperators(y2, 1)
+            If expression2.GetOperators(y2, 2) <> "" And expression2.GetOperators(y2, 1) < lowestop Then lowestop = expression2.GetOperators(y2, 1)
         Next
         ' If an operator with a column-2 entry lies before theSmallestOne, a position of 1 or more
         ' retries with a leading "1*" factor. Otherwise the whole expression becomes one factor
         ' with exponent 1.
-        If coreferLines < theSmallestOne Then
-            If coreferLines >= 1 Then
+        If lowestop < theSmallestOne Then
+            If lowestop >= 1 Then
                 Return doProducts("1*" & expression)
             Else
                 expArr(0, 0) = expression
@@ -532,7 +532,7 @@ FinisIntegral:
             End If
         End If
 
-        ' Collects the c001c and c002c entries in their unordered sequence; sanityChecks walks
+        ' Collects the c001c and c002c entries in their unordered sequence; partIndex walks
         ' them, one per "*" or "/" found.
         Dim cxx As Integer = 0
         For y2 = 0 To expression2.getNumberOfOperators() - 1
@@ -545,20 +545,20 @@ FinisIntegral:
         Next
 
         Do
-            index = InStr(doneWithCorrect, expression, "*")
-            position = InStr(doneWithCorrect, expression, "/")
+            index = InStr(searchStart, expression, "*")
+            position = InStr(searchStart, expression, "/")
 
             ' A split happens only when the current collected entry sits at theSmallestOne; either
             ' way the search resumes after the operator found. "a*b/c" gives row a, row b with
             ' "*", and row c with "/".
-            If (index > 0 And (index < position Or position = 0)) And ExpressionParts(sanityChecks, 1) = theSmallestOne Then
+            If (index > 0 And (index < position Or position = 0)) And ExpressionParts(partIndex, 1) = theSmallestOne Then
                 expArr(xxx, 0) = Mid(expression, oldIndex2, (index - oldIndex2))
                 oldIndex2 = index + 1
                 expArr(xxx + 1, 2) = "*"
                 xxx = xxx + 1
             End If
 
-            If (position > 0 And (position < index Or index = 0)) And ExpressionParts(sanityChecks, 1) = theSmallestOne Then
+            If (position > 0 And (position < index Or index = 0)) And ExpressionParts(partIndex, 1) = theSmallestOne Then
                 expArr(xxx, 0) = Mid(expression, oldIndex2, (position - oldIndex2))
                 oldIndex2 = position + 1
                 expArr(xxx + 1, 2) = "/"
@@ -573,10 +573,10 @@ FinisIntegral:
                 foundFinished = True
             End If
 
-            If (index > 0 And (index < position Or position = 0)) Then doneWithCorrect = index + 1
-            If (position > 0 And (position < index Or index = 0)) Then doneWithCorrect = position + 1
+            If (index > 0 And (index < position Or position = 0)) Then searchStart = index + 1
+            If (position > 0 And (position < index Or index = 0)) Then searchStart = position + 1
 
-            sanityChecks = sanityChecks + 1
+            partIndex = partIndex + 1
 
         Loop While Not foundFinished
 
