@@ -550,15 +550,15 @@ Partial Public Class CalcEngine
     ''' result that does not convert to Double.
     ''' </summary>
     Private Function min(ByVal txt As String) As String
-        Dim AreaList As New System.Collections.ArrayList
+        Dim results As New System.Collections.ArrayList
         Dim strtpos As Integer
-        Dim area As Double
+        Dim candidate As Double
         Dim commapos As Integer
         Dim value As String
         Dim done As Boolean
         Dim count As Integer
         Dim n2 As Integer
-        Dim [single] As Double
+        Dim other As Double
         Dim engine As New CalcEngine(degrees, False, mem, float, decimalSeparator)
         strtpos = 1
         commapos = InStr(1, txt, ",", CompareMethod.Binary)
@@ -574,7 +574,7 @@ Partial Public Class CalcEngine
             ' installed UI culture.
             value = Replace(value, decimalSeparator, My.Computer.Info.InstalledUICulture.NumberFormat.NumberDecimalSeparator, Compare:=CompareMethod.Binary)
             engine.PrepareExpression(value)
-            AreaList.Add(engine.Calculate())
+            results.Add(engine.Calculate())
             engine.clearTemp()
             strtpos = commapos
             commapos = InStr((commapos + 1), txt, ",", CompareMethod.Binary)
@@ -583,29 +583,29 @@ Partial Public Class CalcEngine
                 value = txt.Substring(strtpos, (Len(txt) - strtpos))
                 value = Replace(value, decimalSeparator, My.Computer.Info.InstalledUICulture.NumberFormat.NumberDecimalSeparator, Compare:=CompareMethod.Binary)
                 engine.PrepareExpression(value)
-                AreaList.Add(engine.Calculate())
+                results.Add(engine.Calculate())
                 engine.clearTemp()
             End If
         End While
         ' The first value that no other value is below is returned.
-        For count = 0 To AreaList.Count - 1
+        For count = 0 To results.Count - 1
             Try
-                area = CDbl(AreaList.Item(count))
-                For n2 = 0 To AreaList.Count - 1
+                candidate = CDbl(results.Item(count))
+                For n2 = 0 To results.Count - 1
                     done = True
-                    [single] = CDbl(AreaList.Item(n2))
-                    If area > [single] Then
+                    other = CDbl(results.Item(n2))
+                    If candidate > other Then
                         done = False
                         Exit For
                     End If
                 Next
                 If done Then
                     ' CStr formats the result with the current culture.
-                    min = CStr(area)
+                    min = CStr(candidate)
                     Exit Function
                 End If
             Catch
-                'Some incompatible units in areas
+                ' A result that is no number gives serror.
                 min = "serror"
                 Exit Function
             End Try
