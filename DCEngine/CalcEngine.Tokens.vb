@@ -27,13 +27,13 @@ Partial Public Class CalcEngine
 
                 i = InStr(1, nm(j), "(")
                 If i > 0 Then
-                    k = k + UBound(Split(nm(j), "(")) 'prper
+                    k = k + UBound(Split(nm(j), "("))
                     nm(j) = Replace(nm(j), "(", "")
                 End If
 
                 i = InStr(1, nm(j), ")")
                 If i > 0 Then
-                    k = k - UBound(Split(nm(j), ")")) 'prper
+                    k = k - UBound(Split(nm(j), ")"))
                     nm(j) = Replace(nm(j), ")", "")
                 End If
 
@@ -56,13 +56,13 @@ Partial Public Class CalcEngine
 
                     i = InStr(1, nm(j), "(")
                     If i > 0 Then
-                        k = k + UBound(Split(nm(j), "(")) 'prper
+                        k = k + UBound(Split(nm(j), "("))
                         nm(j) = Replace(nm(j), "(", "")
                     End If
 
                     i = InStr(1, nm(j), ")")
                     If i > 0 Then
-                        k = k - UBound(Split(nm(j), ")")) 'prper
+                        k = k - UBound(Split(nm(j), ")"))
                         nm(j) = Replace(nm(j), ")", "")
                     End If
 
