@@ -60,12 +60,16 @@ Partial Public Class CalcEngine
             stb(m) = Mid(number2, m + 1, 1)
         Next m
 
+        ' Past the end of a shorter fractional part the array holds empty strings, which are
+        ' treated as "0".
+        ' All are set before the loop, as a borrow reads the place to its left before that place's turn.
+        For k = 0 To nu
+            If sta(k) = "" Then sta(k) = "0"
+            If stb(k) = "" Then stb(k) = "0"
+        Next k
+
         Dim I As Integer
         For I = 0 To nu
-            ' Past the end of a shorter fractional part the array holds empty strings, which are
-            ' treated as "0".
-            If sta(nu - I) = "" Then sta(nu - I) = "0"
-            If stb(nu - I) = "" Then stb(nu - I) = "0"
             If sta(nu - I) = "," Then
                 'if the number is a comma
             Else

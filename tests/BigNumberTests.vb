@@ -35,6 +35,7 @@ Public Class BigNumberTests
     <Theory>
     <InlineData("1.5bn+1", "2,5")>
     <InlineData("5.5bn-2.25", "3,25")>
+    <InlineData("722.2292bn+-3492", "-2769,7708")>
     <InlineData("1.5bn-1", "0,5")>
     <InlineData("2.5bn*2", "5,0")>
     <InlineData("10.5bn/2", "5,25")>
